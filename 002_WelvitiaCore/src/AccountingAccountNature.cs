@@ -1,0 +1,10 @@
+namespace Welvitia.Core
+{
+    public enum AccountingAccountNature
+    {
+        [ReferenceValue("B")]
+        Balance,
+        [ReferenceValue("R")]
+        ProfitAndLost
+    }
+}

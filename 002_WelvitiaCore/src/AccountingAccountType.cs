@@ -1,0 +1,10 @@
+namespace Welvitia.Core
+{
+    public enum AccountingAccountType
+    {
+        [ReferenceValue("M")]
+        Ledger,
+        [ReferenceValue("A")]
+        Subledger
+    }
+}

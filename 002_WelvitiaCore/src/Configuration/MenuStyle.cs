@@ -1,0 +1,13 @@
+namespace Welvitia.Core.Configuration
+{
+    /// <summary>
+    /// Which navigation elements are shown alongside the menu.
+    /// </summary>
+    public enum MenuStyle
+    {
+        OnlyMenu,
+        MenuAndHome,
+        MenuAndButton,
+        All
+    }
+}
