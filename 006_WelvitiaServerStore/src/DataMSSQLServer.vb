@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Text
 Imports System.Text.RegularExpressions
 
-Friend Class DataMSSQLServer
+Public Class DataMSSQLServer
 
     Implements IDataStore
     Implements IDisposable

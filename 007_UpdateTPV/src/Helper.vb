@@ -8,7 +8,7 @@ Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Threading
 
-Class Helper
+Public Class Helper
 
 #Region "Public functions"
 

@@ -1,0 +1,39 @@
+Public Class HelperTests
+
+    <Fact>
+    Public Sub SplitSentences_SeparatesOnSemicolonAndGo_DropsBlankPieces()
+        Dim sentences = HelperSql.SplitSentences("CREATE TABLE A (Id int);" & vbCrLf & "GO" & vbCrLf & "INSERT INTO A VALUES (1);;" & vbCrLf & "  " & vbCrLf & "go" & vbCrLf & "SELECT * FROM A")
+
+        Assert.Equal({"CREATE TABLE A (Id int)", "INSERT INTO A VALUES (1)", "SELECT * FROM A"}, sentences.Select(Function(s) s.Trim()).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionString_BlankUserGivesIntegratedSecurity_ElseSqlLogin()
+        Assert.Equal("Data Source=(local)\;Initial Catalog=master;Integrated Security=True;", HelperSql.ConnectionString("(local)\", " ", "secret"))
+        Assert.Equal("Data Source=srv;Initial Catalog=TPV;User Id=sa;Password=pw;", HelperSql.ConnectionString("srv", "sa", "pw", "TPV"))
+    End Sub
+
+    <Fact>
+    Public Sub EncryptDecrypt_RoundTrip_AndEmptyGivesNothing()
+        Dim cipher = Helper.Encrypt(HelperSql.KEY_CRYPTO, "clave ñ")
+
+        Assert.NotEqual("clave ñ", cipher)
+        Assert.Equal("clave ñ", Helper.Decrypt(HelperSql.KEY_CRYPTO, cipher))
+        Assert.Null(Helper.Encrypt(HelperSql.KEY_CRYPTO, ""))
+    End Sub
+
+    <Fact>
+    Public Sub RegistryParameters_RoundTripThroughRegistry()
+        Helper.GetRegistryKey(Helper.GetRegistryWelvitiaTpvKey(), True).Close()
+        Dim saved = HelperSql.GetRegistryParameters()
+        Try
+            HelperSql.SetRegistryParameters("127.0.0.1,1433", "tpv", "pw;1")
+
+            Assert.Equal(("127.0.0.1,1433", "tpv", "pw;1"), HelperSql.GetRegistryParameters())
+            Assert.NotEqual("pw;1", Helper.GetRegistryWelvitiaTpvKeyValue(HelperSql.KEY_PASSWORD))
+        Finally
+            HelperSql.SetRegistryParameters(saved.Item1, saved.Item2, saved.Item3)
+        End Try
+    End Sub
+
+End Class
