@@ -479,7 +479,7 @@ namespace Welvitia.Core
         {
             // A blank series means the document is shown by its number alone, and the mask is
             // ignored.
-            if (Convert.StringIsEmpty(serial, withTrim: true))
+            if (Convert.StringIsEmpty(serial, whiteSpaceIsEmpty: true))
             {
                 return Convert.ValueToString(number);
             }

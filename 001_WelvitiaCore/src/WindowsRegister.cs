@@ -11,7 +11,7 @@ namespace Welvitia.Core
         /// <returns>[32] Software\Welvitia - [64] Software\Wow6432Node\Welvitia</returns>
         public static string RegistryKeyWelvitia()
         {
-            return Environment.Is64BitOperatingSystem ? @"Software\Wow6432Node\Welvitia" : @"Software\Welvitia";
+            return System.Environment.Is64BitOperatingSystem ? @"Software\Wow6432Node\Welvitia" : @"Software\Welvitia";
         }
 
         /// <summary>
@@ -145,7 +145,7 @@ namespace Welvitia.Core
         /// <returns>[32] Software - [64] Software\Wow6432Node</returns>
         public static string RegistryKey()
         {
-            return Environment.Is64BitOperatingSystem ? @"Software\Wow6432Node" : @"Software";
+            return System.Environment.Is64BitOperatingSystem ? @"Software\Wow6432Node" : @"Software";
         }
 
         /// <summary>

@@ -1,4 +1,3 @@
-using Welvitia.Core.Classes;
 using Welvitia.Core.Models;
 
 namespace Welvitia.Core

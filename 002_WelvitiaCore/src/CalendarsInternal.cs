@@ -313,7 +313,7 @@ namespace Welvitia.Core
         {
             DataRow row = dataDetails.NewRow();
             Data.CopyRow(rowCalendar, row);
-            row["Tipo"] = Convert.ToInt32(Calendars.ToCalendarKind(rowCalendar));
+            row["Tipo"] = System.Convert.ToInt32(Calendars.ToCalendarKind(rowCalendar));
             row["Fecha"] = dateDetail;
             dataDetails.Rows.Add(row);
         }

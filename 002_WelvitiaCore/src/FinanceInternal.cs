@@ -376,7 +376,7 @@ namespace Welvitia.Core
 		public static bool SchemaLineInThisFormulaExist(AccountSchemaLine currentItem, List<AccountSchemaLine> items)
 		{
 			// error in formula -> forumula references to non existing rows
-			if (currentItem.FormulaType == AccountSchemaLineFormulaType.Manual && !string.IsNullOrEmpty(currentItem.Formula))
+			if (currentItem.FormulaType == AccountSchemaLineFormulaType.RowFormula && !string.IsNullOrEmpty(currentItem.Formula))
 			{
 				return AllCodesInThisFormulaExist(currentItem.Formula, items.Select(i => i.Row).ToList());
 			}

@@ -11,14 +11,14 @@ namespace Welvitia.Core
         /// <param name="type">Tipo.</param>
         public static string AllowedExtension(this NotificationAttachmentType type)
         {
-            // Only DynamicContent, DynamicReport and ReportTable have a client extension. Any
+            // Only DynamicContent, ReportContent and FormContent have a client extension. Any
             // other type falls through to an empty string.
             switch (type)
             {
                 case NotificationAttachmentType.DynamicContent:
                     return "xlsx";
-                case NotificationAttachmentType.DynamicReport:
-                case NotificationAttachmentType.ReportTable:
+                case NotificationAttachmentType.ReportContent:
+                case NotificationAttachmentType.FormContent:
                     return "pdf";
                 default:
                     break;

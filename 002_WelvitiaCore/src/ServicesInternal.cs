@@ -2,7 +2,6 @@ using Welvitia.Core.Configuration;
 using Welvitia.Core.Exceptions;
 using Welvitia.Core.Models;
 using Welvitia.Core.Properties;
-using Welvitia.Core.UserConfiguration;
 using System;
 using System.Data;
 using System.Linq;

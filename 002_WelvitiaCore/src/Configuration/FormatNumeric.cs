@@ -1,4 +1,3 @@
-using Welvitia.Core.Enums;
 
 namespace Welvitia.Core.Configuration
 {

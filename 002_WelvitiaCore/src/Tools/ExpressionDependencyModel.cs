@@ -1,6 +1,5 @@
 using Welvitia.Core.Exceptions;
 using Welvitia.Core.Tools;
-using Welvitia.Core.Cache;
 using static Welvitia.Core.Tools.MarkerExpression;
 
 namespace Welvitia.Core.Tools

@@ -1,6 +1,5 @@
 using Welvitia.Core.Exceptions;
 using Welvitia.Core.Tools;
-using Welvitia.Core.Enums;
 using System;
 using System.Collections.Generic;
 using System.Data;
