@@ -280,8 +280,8 @@ namespace Welvitia.Core {
         }
 
         public void CalculatePhase(decimal quantityToManufacture, ManufacturingOrderPhaseInternal phase) {
-            phase.MachineTimeEstimated = Convert.ValueToDecimal(Manufacturings.CalculateMachineTimeEstimated(quantityToManufacture, phase), DecimalsTime);
-            phase.StaffTimeEstimated = Convert.ValueToDecimal(Manufacturings.CalculateStaffTimeEstimated(quantityToManufacture, phase), DecimalsTime);
+            phase.MachineTimeEstimated = Convert.ValueToRoundDecimal(Manufacturings.CalculateMachineTimeEstimated(quantityToManufacture, phase), DecimalsTime);
+            phase.StaffTimeEstimated = Convert.ValueToRoundDecimal(Manufacturings.CalculateStaffTimeEstimated(quantityToManufacture, phase), DecimalsTime);
         }
 
         /// <summary>

@@ -31,6 +31,8 @@ namespace Welvitia.Core.Models
     [DataContract]
     public class FileInfo
     {
+        [DataMember] public string Name { get; set; }
+        [DataMember] public long Length { get; set; }
     }
 
     /// <summary>
@@ -40,6 +42,8 @@ namespace Welvitia.Core.Models
     [DataContract]
     public class TableFileProperties
     {
+        [DataMember] public long Id { get; set; }
+        [DataMember] public string FileName { get; set; }
     }
 
     /// <summary>
@@ -49,6 +53,8 @@ namespace Welvitia.Core.Models
     [DataContract]
     public class StateRowLock
     {
+        [DataMember] public bool Locked { get; set; }
+        [DataMember] public string Process { get; set; }
     }
 
     /// <summary>
@@ -58,6 +64,8 @@ namespace Welvitia.Core.Models
     [DataContract]
     public class Notification
     {
+        [DataMember] public long Id { get; set; }
+        [DataMember] public string Message { get; set; }
     }
 
     /// <summary>
@@ -67,6 +75,7 @@ namespace Welvitia.Core.Models
     [DataContract]
     public class RateQuery
     {
+        [DataMember] public string ProductCode { get; set; }
     }
 
     /// <summary>
@@ -76,6 +85,8 @@ namespace Welvitia.Core.Models
     [DataContract]
     public class InfoProduct
     {
+        [DataMember] public string ProductCode { get; set; }
+        [DataMember] public decimal Price { get; set; }
     }
 
     /// <summary>

@@ -682,7 +682,7 @@ namespace Welvitia.Core.Configuration
                         if (index == -1)
                             data.Database = BracketsRemove(fieldAlias);
                         else
-                            data.Database = BracketsRemove(fieldAlias.Substring(0, index - 1));
+                            data.Database = BracketsRemove(fieldAlias.Substring(0, index));
                     }
                 }
             }

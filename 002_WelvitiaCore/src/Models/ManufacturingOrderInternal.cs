@@ -42,7 +42,7 @@ namespace Welvitia.Core.Models
     public class ManufacturingOrderPhaseInternal : ManufacturingOrderPhase
     {
         [DataMember] public string Code { get; set; }
-        [DataMember] public int? Sequence { get; set; }
+        [DataMember] public int Sequence { get; set; }
         [DataMember] public int? SequenceNext { get; set; }
         [DataMember] public string MachineCode { get; set; }
         [DataMember] public decimal StaffQuantity { get; set; }

@@ -376,11 +376,11 @@ namespace Welvitia.Core.Tools
             while (mainMatch.Success)
             {
                 // A backslash before a marker escapes it. The backslash is removed and the marker
-                // is kept as literal text. The offset comes from the original content, so it can
-                // drift once earlier replacements change the length of result.
+                // is kept as literal text. It is removed by value, like the replacements below,
+                // because earlier replacements change the offsets in result.
                 if (mainMatch.Index > 0 && content.Substring(mainMatch.Index - 1, 1) == @"\")
                 {
-                    result = result.Remove(mainMatch.Index - 1, 1);
+                    result = result.Replace(@"\" + mainMatch.Value, mainMatch.Value);
                     mainMatch = mainMatch.NextMatch();
                     continue;
                 }
