@@ -1172,7 +1172,7 @@ Public Class DataMSSQLServer
                             columnDefault = DataHelper.SubstringWith(columnDefault, "(", ")")
                             columnDefault = DataHelper.SubstringWith(columnDefault, "(", ")")
                             Dim columnBool As Boolean
-                            Boolean.TryParse(columnDefault, columnBool)
+                            If Not Boolean.TryParse(columnDefault, columnBool) Then columnBool = (columnDefault = "1")
                             data.Columns(columnName).DefaultValue = columnBool
                         Case CategoryData.Decimal
                             columnDefault = DataHelper.SubstringWith(columnDefault, "(", ")")

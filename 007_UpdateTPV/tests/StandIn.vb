@@ -4,7 +4,7 @@ Imports System.Net.Sockets
 
 ''' <summary>
 ''' Starts a stand-in of stubs/ (through its start.sh) on a free 127.0.0.1 port with a data folder
-''' of its own, and stops it when the tests that share it are done.
+''' of its own, and stops it and removes that folder when the tests that share it are done.
 ''' </summary>
 Public MustInherit Class StandIn
     Implements IDisposable
@@ -41,6 +41,7 @@ Public MustInherit Class StandIn
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Run($"stop --data ""{DataFolder}""")
+        Directory.Delete(DataFolder, True)
     End Sub
 
 End Class
