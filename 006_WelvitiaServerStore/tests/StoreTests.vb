@@ -1,12 +1,12 @@
 Imports System.Resources
 
 Public Class StoreTests
-    Implements IClassFixture(Of SqlServerStandIn)
+    Implements IClassFixture(Of StoreStandIn)
 
     Private Shared ReadOnly Messages As New ResourceManager("Welvitia.Server.Store.Resources", GetType(IDataStore).Assembly)
-    Private ReadOnly _server As SqlServerStandIn
+    Private ReadOnly _server As StoreStandIn
 
-    Public Sub New(server As SqlServerStandIn)
+    Public Sub New(server As StoreStandIn)
         _server = server
     End Sub
 

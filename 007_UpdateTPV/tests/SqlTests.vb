@@ -11,7 +11,7 @@ Public Class SqlTests
 
     <Fact>
     Public Sub HelperSql_RunsStatementsScalarsAndTables()
-        Dim conn = _server.ConnectionString()
+        Dim conn = HelperSql.ConnectionString(_server.Server, SqlServerStandIn.User, SqlServerStandIn.Password)
         HelperSql.ExecuteNonQuery(conn, "CREATE TABLE TPV_VERSION (Nombre nvarchar(100) NULL, VersionBD nvarchar(3) NOT NULL)")
         Assert.Equal(1, HelperSql.ExecuteNonQuery(conn, "INSERT TPV_VERSION (Nombre, VersionBD) VALUES (NULL, '001')"))
         Assert.Equal(1, HelperSql.ExecuteNonQuery(conn, "UPDATE TPV_VERSION SET VersionBD='002' WHERE Nombre is null"))

@@ -14,25 +14,3 @@ Public Class WebApiStandIn
     End Property
 
 End Class
-
-Public Class SqlServerStandIn
-    Inherits StandIn
-
-    Public Const User As String = "sa"
-    Public Const Password As String = "StandIn.1"
-
-    Public Sub New()
-        MyBase.New("stubs/SqlServer/start.sh", $"--user {User} --password {Password}")
-    End Sub
-
-    Public ReadOnly Property Server As String
-        Get
-            Return $"127.0.0.1,{Port}"
-        End Get
-    End Property
-
-    Public Function ConnectionString(Optional database As String = "master") As String
-        Return HelperSql.ConnectionString(Server, User, Password, database)
-    End Function
-
-End Class
