@@ -1,5 +1,6 @@
 using Welvitia.WebApi.Connection.Controllers.V1;
 using Welvitia.WebApi.Connection.Controllers.V1.Interfaces;
+using Welvitia.WebApi.Connection.Controllers.V2;
 using Welvitia.WebApi.Connection.Interfaces;
 using Welvitia.WebApi.Connection.Models;
 
@@ -20,6 +21,7 @@ namespace Welvitia.WebApi.Connection
         /// settings instance.
         /// </summary>
         public IControllerV1 V1 => new ControllerV1(ConnectionSettings);
+        public IControllerV2 V2 => new ControllerV2(ConnectionSettings);
 
         public Connection(string address, string apikey)
         {

@@ -175,11 +175,19 @@ namespace Welvitia.WebApi.Connection.Helpers
                 {
                     WriteLog("Post", url);
 
-                    // The Accept header is added only for XML; otherwise the server's default
-                    // format is used.
+                    // The Accept header is added for XML, CSV and plain text; otherwise the server's
+                    // default format is used.
                     if (responseFormat == ResponseFormat.Xml)
                     {
                         client.DefaultRequestHeaders.Add("Accept", "application/xml");
+                    }
+                    else if (responseFormat == ResponseFormat.Csv)
+                    {
+                        client.DefaultRequestHeaders.Add("Accept", "text/csv");
+                    }
+                    else if (responseFormat == ResponseFormat.TextPlain)
+                    {
+                        client.DefaultRequestHeaders.Add("Accept", "text/plain");
                     }
                     client.DefaultRequestHeaders.Add(Connection.HeaderApiVersion, ((int)version).ValueToString());
                     client.DefaultRequestHeaders.Add(Connection.HeaderApikey, apiKey);
@@ -330,13 +338,13 @@ namespace Welvitia.WebApi.Connection.Helpers
             {
                 case TypeCode.Object:
 
-                    if (typeof(TResult) == typeof(Stream))
+                    if (typeof(TResult) == typeof(Stream) || typeof(TResult) == typeof(FileStream))
                     {
                         var r = await response.Content.ReadAsStreamAsync();
 
                         // The body is copied into memory so the returned stream stays usable after
                         // the response is disposed by the caller's using block.
-                        var memoryStream = new MemoryStream();
+                        Stream memoryStream = typeof(TResult) == typeof(FileStream) ? new FileStream(Path.GetTempFileName(), FileMode.Create, FileAccess.ReadWrite, FileShare.None, 4096, FileOptions.DeleteOnClose) : new MemoryStream();
                         await r.CopyToAsync(memoryStream);
                         // The position is rewound so the caller reads from the start of the copied
                         // data.

@@ -13,6 +13,7 @@ using Welvitia.WebApi.Connection.Helpers;
 using Welvitia.WebApi.Connection.Models;
 
 using FileInfo = Welvitia.Core.Models.FileInfo;
+using Data = Welvitia.Core.Models.Data;
 
 namespace Welvitia.WebApi.Connection.Controllers.V1.Base
 {

@@ -6,6 +6,7 @@ using System.Data;
 using System.IO;
 using System.Threading.Tasks;
 using FileInfo = Welvitia.Core.Models.FileInfo;
+using Data = Welvitia.Core.Models.Data;
 
 namespace Welvitia.WebApi.Connection.Controllers.V1.Interfaces
 {

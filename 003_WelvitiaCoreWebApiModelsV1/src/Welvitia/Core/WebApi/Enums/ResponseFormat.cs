@@ -10,6 +10,8 @@ namespace Welvitia.Core.WebApi.Enums
     public enum ResponseFormat
     {
         Json = 1,
-        Xml = Json * 2
+        Xml = Json * 2,
+        Csv = Xml * 2,
+        TextPlain = Csv * 2
     }
 }
