@@ -1,3 +1,4 @@
+<Collection("Registry")>
 Public Class HelperTests
 
     <Fact>
@@ -33,6 +34,18 @@ Public Class HelperTests
             Assert.NotEqual("pw;1", Helper.GetRegistryWelvitiaTpvKeyValue(HelperSql.KEY_PASSWORD))
         Finally
             HelperSql.SetRegistryParameters(saved.Item1, saved.Item2, saved.Item3)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub GetInstancesLocal_ListsTheInstalledInstances_DefaultInstanceWithoutName()
+        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Microsoft SQL Server")
+            key.SetValue("InstalledInstances", {"MSSQLSERVER", "SQLEXPRESS"}, Microsoft.Win32.RegistryValueKind.MultiString)
+        End Using
+        Try
+            Assert.Equal({"(local)\", "(local)\SQLEXPRESS"}, HelperSql.GetInstancesLocal())
+        Finally
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Microsoft\Microsoft SQL Server")
         End Try
     End Sub
 
