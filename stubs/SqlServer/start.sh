@@ -17,9 +17,9 @@ if [ "${1:-}" = stop ]; then
   rm -f "$data/sqlserver.pid"; exit 0
 fi
 mkdir -p "$data"
-dll="$here/bin/Release/net10.0/SqlServerStandIn.dll"
+dll="$here/bin/Debug/net10.0/SqlServerStandIn.dll"
 if [ ! -f "$dll" ] || [ -n "$(find "$here" -maxdepth 1 \( -name '*.cs' -o -name '*.csproj' \) -newer "$dll")" ]; then
-  dotnet build "$here/SqlServerStandIn.csproj" -c Release -nologo -v q >"/tmp/sqlserver-standin.build.log" 2>&1 \
+  dotnet build "$here/SqlServerStandIn.csproj" -nologo -v q >"/tmp/sqlserver-standin.build.log" 2>&1 \
     || { cat /tmp/sqlserver-standin.build.log >&2; exit 1; }
 fi
 port="${SQLSTANDIN_PORT:-1433}"; bind="${SQLSTANDIN_BIND:-127.0.0.1}"

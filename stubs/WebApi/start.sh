@@ -64,9 +64,9 @@ if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then
     exit 1
 fi
 
-dll="$here/bin/Release/net10.0/WebApiStandIn.dll"
+dll="$here/bin/Debug/net10.0/WebApiStandIn.dll"
 if [ ! -f "$dll" ] || [ -n "$(find "$here" -maxdepth 1 \( -name '*.cs' -o -name '*.csproj' -o -name '*.sql' \) -newer "$dll")" ]; then
-    dotnet build "$here/WebApiStandIn.csproj" -c Release --nologo > "$data/build.log" 2>&1 || { cat "$data/build.log" >&2; exit 1; }
+    dotnet build "$here/WebApiStandIn.csproj" --nologo > "$data/build.log" 2>&1 || { cat "$data/build.log" >&2; exit 1; }
 fi
 
 args=(--Port "$port" --ApiKey "$key" --DataFolder "$data")
