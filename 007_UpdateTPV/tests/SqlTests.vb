@@ -30,7 +30,7 @@ Public Class SqlTests
     End Sub
 
     <Fact>
-    Public Sub Editor_OnlySelectFillsTheGrid_OtherStatementsReportRowsAffected()
+    Public Sub Editor_OnlySelectFillsTheGrid_OtherStatementsReportRowsAffected_EmptyClears()
         Using frm As New frmEditorSql With {.Server = _server.Server, .User = SqlServerStandIn.User, .Password = SqlServerStandIn.Password}
             Dim tools = CType(frm.Controls.Find("tsOpciones", True)(0), ToolStrip)
             Dim databases = CType(tools.Items("cmbBaseDatos"), ToolStripComboBox)
@@ -53,6 +53,9 @@ Public Class SqlTests
             execute.PerformClick()
             Assert.Null(grid.DataSource)
             Assert.Equal("(-1 filas afectadas)", result.Lines(0))
+
+            tools.Items("tbtnVaciar").PerformClick()
+            Assert.Equal(("", ""), (sentence.Text, result.Text))
         End Using
     End Sub
 
