@@ -8,9 +8,14 @@
 set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
 data="${SQLSTANDIN_DATA:-${TMPDIR:-/tmp}/sqlserver-standin}"
+port="${SQLSTANDIN_PORT:-1433}"; bind="${SQLSTANDIN_BIND:-127.0.0.1}"
 args=("$@")
 for ((i = 0; i < ${#args[@]}; i++)); do
-  case "${args[$i]}" in --data) data="${args[$((i + 1))]}" ;; --data=*) data="${args[$i]#--data=}" ;; esac
+  case "${args[$i]}" in
+    --data) data="${args[$((i + 1))]}" ;; --data=*) data="${args[$i]#--data=}" ;;
+    --port) port="${args[$((i + 1))]}" ;; --port=*) port="${args[$i]#--port=}" ;;
+    --bind) bind="${args[$((i + 1))]}" ;; --bind=*) bind="${args[$i]#--bind=}" ;;
+  esac
 done
 if [ "${1:-}" = stop ]; then
   [ -f "$data/sqlserver.pid" ] && kill "$(cat "$data/sqlserver.pid")" 2>/dev/null || true
@@ -22,13 +27,6 @@ if [ ! -f "$dll" ] || [ -n "$(find "$here" -maxdepth 1 \( -name '*.cs' -o -name 
   dotnet build "$here/SqlServerStandIn.csproj" -nologo -v q >"/tmp/sqlserver-standin.build.log" 2>&1 \
     || { cat /tmp/sqlserver-standin.build.log >&2; exit 1; }
 fi
-port="${SQLSTANDIN_PORT:-1433}"; bind="${SQLSTANDIN_BIND:-127.0.0.1}"
-for ((i = 0; i < ${#args[@]}; i++)); do
-  case "${args[$i]}" in
-    --port) port="${args[$((i + 1))]}" ;; --port=*) port="${args[$i]#--port=}" ;;
-    --bind) bind="${args[$((i + 1))]}" ;; --bind=*) bind="${args[$i]#--bind=}" ;;
-  esac
-done
 log="${SQLSTANDIN_LOG:-/tmp/sqlserver-standin.$port.log}"
 nohup dotnet "$dll" "$@" >"$log" 2>&1 &
 pid=$!
