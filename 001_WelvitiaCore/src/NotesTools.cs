@@ -263,11 +263,13 @@ namespace Welvitia.Core
                 case "ventas_pedidos": return NoteType.SalesOrder;
                 case "ventas_oferta": return NoteType.SalesQuotation;
                 default:
-                    // The order of these tests matters. "notas_alm_exp_" must come before the
-                    // shorter "notas_alm_", or dispatch codes such as "notas_alm_exp_crear" would
-                    // resolve to TransferStorage. Show and Reports codes such as
-                    // "COMPRAS_PRESUPUESTOS" or "INF_ALMACENES" match no name or prefix and throw.
+                    // The order of these tests matters. "notas_alm_exp_" and "notas_alm_alb_" must
+                    // come before the shorter "notas_alm_", or dispatch and transfer-delivery codes
+                    // such as "notas_alm_exp_crear" would resolve to TransferStorage. Show and
+                    // Reports codes such as "COMPRAS_PRESUPUESTOS" or "INF_ALMACENES" match no name
+                    // or prefix and throw.
                     if (process.StartsWith("notas_alm_exp_")) return NoteType.SalesDispatches;
+                    else if (process.StartsWith("notas_alm_alb_")) return NoteType.TransferStorageDelivery;
                     else if (process.StartsWith("notas_alm_")) return NoteType.TransferStorage;
                     else if (process.StartsWith("notas_cer_")) return NoteType.SalesCertification;
                     else if (process.StartsWith("notas_cte_alb_")) return NoteType.SalesDeliveryNote;
@@ -279,7 +281,6 @@ namespace Welvitia.Core
                     else if (process.StartsWith("notas_prv_ped_")) return NoteType.PurchaseOrder;
                     else if (process.StartsWith("notas_prv_pto_")) return NoteType.PurchaseQuotation;
                     else if (process.StartsWith("notas_sal_")) return NoteType.NonStandardOutput;
-                    else if (process.StartsWith("notas_trc_")) return NoteType.TransferStorageDelivery;
                     else throw new Exceptions.HandledException(string.Format(R.NoteType_NotFound, process.CodeInMessage()));
             }
         }

@@ -104,6 +104,18 @@ namespace Welvitia.Core.Tests
         }
 
         [Fact]
+        public void TransferDeliveryCodesReadBackAsTransferDeliveries()
+        {
+            foreach (NoteProcess process in Enum.GetValues(typeof(NoteProcess)))
+            {
+                string code = NotesTools.GetProcess(NoteType.TransferStorageDelivery, process);
+                if (code != null && code.StartsWith("NOTAS_"))
+                    Assert.Equal(NoteType.TransferStorageDelivery, NotesTools.ProcessToType(code));
+            }
+            Assert.Equal("NOTAS_ALM_ALB_ELIMINAR", NotesTools.GetProcess("NOTAS_ALM_ALB_EDITAR", NoteProcess.Delete));
+        }
+
+        [Fact]
         public void LineTypesAreReclassifiedByTheirCodes()
         {
             Assert.Equal(LineType.Heading, Lines.Type("p"));

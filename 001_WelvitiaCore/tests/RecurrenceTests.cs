@@ -64,6 +64,23 @@ namespace Welvitia.Core.Tests
         }
 
         [Fact]
+        public void MonthlyPeriodsCountMonthsAcrossAYearEnd()
+        {
+            var asked = new DateTime(2025, 1, 5);
+            Assert.Equal(new DateTime(2025, 2, 10), new MonthlyDayPeriod { Day = 10 }.GetNextDate(new DateTime(2024, 11, 10), asked, 3));
+            Assert.Equal(new DateTime(2025, 2, 10), new MonthlyDayPeriod { Day = 10 }.GetNextDate(new DateTime(2024, 12, 10), asked, 2));
+            var secondTuesday = new MonthlyOrdinalPeriod { Ordinal = Ordinals.Second, DayOfWeek = DayOfWeek.Tuesday };
+            Assert.Equal(new DateTime(2025, 2, 11), secondTuesday.GetNextDate(new DateTime(2024, 11, 12), asked, 3));
+            var task = new RecurrenceTask
+            {
+                StartTime = new TimeSpan(9, 0, 0),
+                LastExecutionUTC = new DateTime(2024, 11, 10, 9, 0, 0, DateTimeKind.Utc),
+                RecurrencePattern = new RecurrenceMonthly { Every = 3, Period = new MonthlyDayPeriod { Day = 10 } }
+            };
+            Assert.Equal(new DateTime(2025, 2, 10, 9, 0, 0, DateTimeKind.Utc), task.GetNextExecutionUTC(new DateTime(2025, 1, 5, 10, 0, 0, DateTimeKind.Utc)));
+        }
+
+        [Fact]
         public void IntervalsAlignToTheStartHourAndStopAtTheEndHour()
         {
             var task = new RecurrenceTask { IntervalTime = TimeSpan.FromMinutes(30) };

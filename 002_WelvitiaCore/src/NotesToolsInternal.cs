@@ -201,7 +201,7 @@ namespace Welvitia.Core {
 					totalLine.AmountLineCurrency += line.AmountLineCurrency;
 					totalLine.CosteParametrizado += line.CosteParametrizado / totalLine.Quantity;
 					if (note.Type == NoteType.PresupuestoCliente && line.AmountLine != decimal.Zero) {
-						// Only for client quotes with a non-zero amount: the parent collects the
+						// Only for certifications with a non-zero amount: the parent collects the
 						// full amount (price × quantity) in ImporteCertificacion and the certified
 						// amount (price × delivered) in PercentCertified. The parent's pass later
 						// turns these into a percentage.
@@ -980,6 +980,7 @@ namespace Welvitia.Core {
 					decimal specialAmount = note.AmountSpecialVAT2;
 					decimal decimal3 = note.AmountGross2;
 					decimal currencyAmountGross22 = note.CurrencyAmountGross2;
+					decimal currencyAmountVAT22 = note.CurrencyAmountVAT2;
 					note.CodeVAT2 = note.CodeVAT1;
 					note.PercentVAT2 = note.PercentVAT1;
 					note.PercentSpecialVAT2 = note.PercentSpecialVAT1;
@@ -987,6 +988,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT2 = note.AmountSpecialVAT1;
 					note.AmountGross2 = note.AmountGross1;
 					note.CurrencyAmountGross2 = note.CurrencyAmountGross1;
+					note.CurrencyAmountVAT2 = note.CurrencyAmountVAT1;
 					note.CodeVAT1 = string1;
 					note.PercentVAT1 = decimal1;
 					note.PercentSpecialVAT1 = percentSpecialVAT;
@@ -994,6 +996,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT1 = specialAmount;
 					note.AmountGross1 = decimal3;
 					note.CurrencyAmountGross1 = currencyAmountGross22;
+					note.CurrencyAmountVAT1 = currencyAmountVAT22;
 					order = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT3) && note.PercentVAT2 > note.PercentVAT3) {
@@ -1004,6 +1007,7 @@ namespace Welvitia.Core {
 					decimal specialAmount = note.AmountSpecialVAT2;
 					decimal decimal3 = note.AmountGross2;
 					decimal currencyAmountGross22 = note.CurrencyAmountGross2;
+					decimal currencyAmountVAT22 = note.CurrencyAmountVAT2;
 					note.CodeVAT2 = note.CodeVAT3;
 					note.PercentVAT2 = note.PercentVAT3;
 					note.PercentSpecialVAT2 = note.PercentSpecialVAT3;
@@ -1011,6 +1015,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT2 = note.AmountSpecialVAT3;
 					note.AmountGross2 = note.AmountGross3;
 					note.CurrencyAmountGross2 = note.CurrencyAmountGross3;
+					note.CurrencyAmountVAT2 = note.CurrencyAmountVAT3;
 					note.CodeVAT3 = string1;
 					note.PercentVAT3 = decimal1;
 					note.PercentSpecialVAT3 = percentSpecialVAT;
@@ -1018,6 +1023,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT3 = specialAmount;
 					note.AmountGross3 = decimal3;
 					note.CurrencyAmountGross3 = currencyAmountGross22;
+					note.CurrencyAmountVAT3 = currencyAmountVAT22;
 					order = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT4) && note.PercentVAT3 > note.PercentVAT4) {
@@ -1028,6 +1034,7 @@ namespace Welvitia.Core {
 					decimal specialAmount = note.AmountSpecialVAT3;
 					decimal decimal3 = note.AmountGross3;
 					decimal currencyAmountGross22 = note.CurrencyAmountGross3;
+					decimal currencyAmountVAT22 = note.CurrencyAmountVAT3;
 					note.CodeVAT3 = note.CodeVAT4;
 					note.PercentVAT3 = note.PercentVAT4;
 					note.PercentSpecialVAT3 = note.PercentSpecialVAT4;
@@ -1035,6 +1042,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT3 = note.AmountSpecialVAT4;
 					note.AmountGross3 = note.AmountGross4;
 					note.CurrencyAmountGross3 = note.CurrencyAmountGross4;
+					note.CurrencyAmountVAT3 = note.CurrencyAmountVAT4;
 					note.CodeVAT4 = string1;
 					note.PercentVAT4 = decimal1;
 					note.PercentSpecialVAT4 = percentSpecialVAT;
@@ -1042,6 +1050,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT4 = specialAmount;
 					note.AmountGross4 = decimal3;
 					note.CurrencyAmountGross4 = currencyAmountGross22;
+					note.CurrencyAmountVAT4 = currencyAmountVAT22;
 					order = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT5) && note.PercentVAT4 > note.PercentVAT5) {
@@ -1052,6 +1061,7 @@ namespace Welvitia.Core {
 					decimal specialAmount = note.AmountSpecialVAT4;
 					decimal decimal3 = note.AmountGross4;
 					decimal currencyAmountGross22 = note.CurrencyAmountGross4;
+					decimal currencyAmountVAT22 = note.CurrencyAmountVAT4;
 					note.CodeVAT4 = note.CodeVAT5;
 					note.PercentVAT4 = note.PercentVAT5;
 					note.PercentSpecialVAT4 = note.PercentSpecialVAT5;
@@ -1059,6 +1069,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT4 = note.AmountSpecialVAT5;
 					note.AmountGross4 = note.AmountGross5;
 					note.CurrencyAmountGross4 = note.CurrencyAmountGross5;
+					note.CurrencyAmountVAT4 = note.CurrencyAmountVAT5;
 					note.CodeVAT5 = string1;
 					note.PercentVAT5 = decimal1;
 					note.PercentSpecialVAT5 = percentSpecialVAT;
@@ -1066,6 +1077,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT5 = specialAmount;
 					note.AmountGross5 = decimal3;
 					note.CurrencyAmountGross5 = currencyAmountGross22;
+					note.CurrencyAmountVAT5 = currencyAmountVAT22;
 					order = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT6) && note.PercentVAT5 > note.PercentVAT6) {
@@ -1076,6 +1088,7 @@ namespace Welvitia.Core {
 					decimal specialAmount = note.AmountSpecialVAT5;
 					decimal decimal3 = note.AmountGross5;
 					decimal currencyAmountGross22 = note.CurrencyAmountGross5;
+					decimal currencyAmountVAT22 = note.CurrencyAmountVAT5;
 					note.CodeVAT5 = note.CodeVAT6;
 					note.PercentVAT5 = note.PercentVAT6;
 					note.PercentSpecialVAT5 = note.PercentSpecialVAT6;
@@ -1083,6 +1096,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT5 = note.AmountSpecialVAT6;
 					note.AmountGross5 = note.AmountGross6;
 					note.CurrencyAmountGross5 = note.CurrencyAmountGross6;
+					note.CurrencyAmountVAT5 = note.CurrencyAmountVAT6;
 					note.CodeVAT6 = string1;
 					note.PercentVAT6 = decimal1;
 					note.PercentSpecialVAT6 = percentSpecialVAT;
@@ -1090,6 +1104,7 @@ namespace Welvitia.Core {
 					note.AmountSpecialVAT6 = specialAmount;
 					note.AmountGross6 = decimal3;
 					note.CurrencyAmountGross6 = currencyAmountGross22;
+					note.CurrencyAmountVAT6 = currencyAmountVAT22;
 					order = false;
 				}
 			} while (!order);
@@ -1102,7 +1117,7 @@ namespace Welvitia.Core {
 		private static void AccumulateLine(NoteInternal note, LineInternal line) {
 			try {
 				int nVAT = 0;
-				// Only purchase/sale notes, or client quotes with a last certification amount,
+				// Only purchase/sale notes, or certifications with a last certification amount,
 				// spread lines over VAT slots; the rest go to slot 1. A line matches a slot only
 				// when code (case-insensitive), rate and special rate all agree. Otherwise it
 				// takes the first empty slot; a seventh distinct rate throws.
@@ -1332,7 +1347,7 @@ namespace Welvitia.Core {
 				// Quantity 0
 				if (line.Quantity == decimal.Zero) line.PrecioUnitario = decimal.Zero;
 				if (note.Type == NoteType.PresupuestoCliente) {
-					// Client quotes only count the certified share. Example: 1000 at 25% gives an
+					// Certifications only count the certified share. Example: 1000 at 25% gives an
 					// amount of 250.
 					line.AmountLine = Convert.ValueToRoundDecimal(line.AmountLine * (line.PercentCertified / d100), note.DecimalsAmount);
 					line.AmountVAT = Convert.ValueToRoundDecimal(line.AmountVAT * (line.PercentCertified / d100), note.DecimalsAmount);

@@ -65,8 +65,8 @@ namespace Welvitia.Core
                 note.SerialCode = Convert.ValueToStringNullable(row[NotesTools.SerialField(note.Type)]);
                 note.Number = Convert.ValueToInt32Nullable(row[NotesTools.NumberField(note.Type)]);
                 // Version comes from a different column for each type: VersionPresupuesto for
-                // quotations, NumEntrega for deliveries. Other types leave it as SetValuesToModel
-                // set it.
+                // quotations, NumEntrega for certifications. Other types leave it as
+                // SetValuesToModel set it.
                 if (note.Type.IsQuotation()) note.Version = Convert.ValueToInt32Nullable(row["VersionPresupuesto"]);
                 if (note.Type == NoteType.Delivery) note.Version = Convert.ValueToInt32Nullable(row["NumEntrega"]);
                 note.ProspectCustomer = false;
@@ -228,7 +228,7 @@ namespace Welvitia.Core
 
                 line.AmountLine = Convert.ValueToDecimal(drLinea["ImporteLinea"]);
                 line.AmountLineCurrency = Convert.ValueToDecimal(drLinea["ImporteLineaDivisa"]);
-                // Certification and prepared or served quantities exist only on delivery notes.
+                // Certification and prepared or served quantities are read only for certifications.
                 if (noteType == NoteType.Delivery)
                 {
                     line.QuantityPrepared = Convert.ValueToDecimal(drLinea["CantidadPreparada"]);

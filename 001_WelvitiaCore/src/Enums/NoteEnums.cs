@@ -57,16 +57,18 @@ namespace Welvitia.Core
 
         #region Aliases
 
-        [ReferenceValue("T")]
-        PresupuestoCliente = SalesQuotation,
+        // Older names of the certification, the type that carries the certified percentages and
+        // the delivery number (NumEntrega).
+        [ReferenceValue("CTF")]
+        PresupuestoCliente = SalesCertification,
         [ReferenceValue("T")]
         Sale = SalesQuotation,
         [ReferenceValue("X")]
         PedidoCliente = SalesOrder,
         [ReferenceValue("Q")]
         PedidoProveedor = PurchaseOrder,
-        [ReferenceValue("C")]
-        Delivery = SalesDeliveryNote,
+        [ReferenceValue("CTF")]
+        Delivery = SalesCertification,
 
         // Report form names (notas_cte_pto, notas_cte_ped, ...) of each type.
         [ReferenceValue("T")]

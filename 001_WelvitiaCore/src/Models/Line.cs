@@ -80,6 +80,7 @@ namespace Welvitia.Core.Models
     public class LineLogistic : ProductLogistic
     {
         [DataMember] public DateTime? DateEntry { get; set; }
+        [DataMember] public decimal Quantity { get; set; }
         [DataMember] public string LocationStoreCode { get; set; }
         [DataMember] public string PhysicalUnitCode { get; set; }
         [DataMember] public decimal? PhysicalUnitRatio { get; set; }

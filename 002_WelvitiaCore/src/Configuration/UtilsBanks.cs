@@ -84,17 +84,12 @@ namespace Welvitia.Core.Configuration
 
                         // Comprobamos
                         checker = SEPAConvertToNumeric(iban.Substring(4) + iban.Substring(0, 2) + "00");
-                        short newControl;
-                        // Only two chunks are handled, so numeric forms longer than about 34
-                        // digits overflow Decimal and throw.
-                        if (checker.Length < 18)
-                            newControl = Convert.ValueToInt16(98 - (Convert.ValueToDecimal(checker) % 97));
-                        else
-                        {
-                            newControl = Convert.ValueToInt16(Convert.ValueToDecimal(checker.Substring(0,18)) % 97);
-                            newControl = Convert.ValueToInt16(98 - (Convert.ValueToDecimal(newControl.ToString() + checker.Substring(18)) % 97));
-
-                        }
+                        // Mod 97 piece by piece over the whole numeric form: each step prepends the
+                        // previous remainder to the next 18 digits, so the decimal never overflows.
+                        short newControl = 0;
+                        for (int start = 0; start < checker.Length; start += 18)
+                            newControl = Convert.ValueToInt16(Convert.ValueToDecimal(newControl.ToString() + checker.Substring(start, Math.Min(18, checker.Length - start))) % 97);
+                        newControl = Convert.ValueToInt16(98 - newControl);
                         iban = iban.Substring(0, 2) + newControl.ToString("00") + iban.Substring(4);
                     }
                 }

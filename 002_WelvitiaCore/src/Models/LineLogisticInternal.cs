@@ -11,7 +11,6 @@ namespace Welvitia.Core.Models
     public class LineLogisticInternal : LineLogistic
     {
         [DataMember(Order = 1)] public long? Id { get; set; }
-        [DataMember(Order = 2)] public decimal Quantity { get; set; }
         [DataMember(Order = 3)] public decimal? QuantityPrepared { get; set; }
         [DataMember(Order = 4)] public decimal? QuantityDelivered { get; set; }
         [DataMember(Order = 5)] public string LocationStoreDestinationCode { get; set; }
@@ -37,6 +36,7 @@ namespace Welvitia.Core.Models
                 DateProduction = DateProduction,
                 DateExpiration = DateExpiration,
                 DateEntry = DateEntry,
+                Quantity = Quantity,
                 LocationStoreCode = LocationStoreCode,
                 PhysicalUnitCode = PhysicalUnitCode,
                 PhysicalUnitRatio = PhysicalUnitRatio

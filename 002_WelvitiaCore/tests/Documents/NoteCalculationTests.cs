@@ -80,6 +80,36 @@ namespace Welvitia.Core.Documents.Tests
 		}
 
 		[Fact]
+		public void Calculate_QuotationTotalsItsLinesAndCertificationItsCertifiedShare()
+		{
+			LineInternal first = Product("A", 3m, 20m, "G21", 21m, 10m), second = Product("B", 2m, 15.50m, "R10", 10m);
+			NoteInternal note = Note(first, second);
+			note.Type = Notes.Type("T");
+			Calculate(note);
+			Assert.Equal(new[] { 54m, 31m, 85m, 14.44m, 99.44m }, new[] { first.AmountLine, second.AmountLine, note.TotalBasesVAT, note.TotalVAT, note.TotalAmount });
+
+			// The old names stand for the certification, which counts only the certified share: half of 54.
+			Assert.Equal(new[] { "CTF", "CTF" }, new[] { NoteType.PresupuestoCliente.ToReference(), NoteType.Delivery.ToReference() });
+			note.Type = NoteType.PresupuestoCliente;
+			first.PercentCertified = 50m;
+			second.PercentCertified = 100m;
+			Calculate(note);
+			Assert.Equal(new[] { 27m, 31m, 58m, 8.77m }, new[] { first.AmountLine, second.AmountLine, note.TotalBasesVAT, note.TotalVAT });
+		}
+
+		[Fact]
+		public void Calculate_ForeignCurrencyVATFollowsItsRate()
+		{
+			NoteInternal note = Note(Product("A", 1m, 200m, "G21", 21m), Product("B", 1m, 100m, "R10", 10m));
+			note.PricesIncludedVAT = true;
+			note.CurrencyCode = "USD";
+			note.CurrencyExchange = 1m;
+			note.ParameterCurrency = "USD;D";
+			Calculate(note);
+			Assert.Equal(new[] { 10m, 100m, 10m, 21m, 200m, 42m }, new[] { note.PercentVAT1, note.AmountBaseVAT1, note.CurrencyAmountVAT1, note.PercentVAT2, note.AmountBaseVAT2, note.CurrencyAmountVAT2 });
+		}
+
+		[Fact]
 		public void Calculate_ChaptersSumTheirLines()
 		{
 			var chapter = new LineInternal { Type = LineType.Chapter, Code = "CAP1", Quantity = 2m };

@@ -61,9 +61,10 @@ namespace Welvitia.Core.Documents.Tests
 		public void ConvertToNoteInternal_FromRows()
 		{
 			NoteInternal note = ConvertToNoteInternal(DeliveryNote());
-			Assert.Equal(NoteType.Delivery, note.Type);
+			Assert.Equal(NoteType.SalesDeliveryNote, note.Type);
 			Assert.Equal(NoteStatus.Accepted, note.Status);
-			Assert.Equal(new object[] { 3L, "A", 15, 2, "C001" }, new object[] { note.Id, note.SerialCode, note.Number, note.Version, note.PropertyCode });
+			// A delivery note has no version; its NumEntrega stays in its own column.
+			Assert.Equal(new object[] { 3L, "A", 15, null, 2, "C001" }, new object[] { note.Id, note.SerialCode, note.Number, note.Version, note.NumEntrega, note.PropertyCode });
 			Assert.Equal(TaxTreatmentType.Export, note.TaxTreatmentType);
 			Assert.Equal(100m, note.AmountBaseVAT1);
 			Assert.Equal("U_Color", Assert.Single(note.Fields).Field);
@@ -90,7 +91,7 @@ namespace Welvitia.Core.Documents.Tests
 			NoteInternal source = ConvertToNoteInternal(DeliveryNote());
 			Note note = source.ToNote();
 			Assert.IsNotType<NoteInternal>(note);
-			Assert.Equal(new object[] { NoteType.Delivery, 15, "C001" }, new object[] { note.Type, note.Number, note.PropertyCode });
+			Assert.Equal(new object[] { NoteType.SalesDeliveryNote, 15, "C001" }, new object[] { note.Type, note.Number, note.PropertyCode });
 			Line line = note.Lines[0];
 			Assert.IsNotType<LineInternal>(line);
 			Assert.Equal(new object[] { "ART1", 2.5m }, new object[] { line.Code, line.Price });
@@ -104,6 +105,22 @@ namespace Welvitia.Core.Documents.Tests
 			Assert.Same(back, back.ResetModelNote());
 			Assert.Null(back.Id);
 			Assert.Equal(15, back.Number);
+		}
+
+		[Fact]
+		public void HeaderColumnsAndBatchQuantitiesCarryOver()
+		{
+			DataSet data = DeliveryNote();
+			DataTable notes = data.Tables["Notas"];
+			foreach (var (column, value) in new (string, object)[] { ("ImportePortes", 12m), ("PorcIVAPortes", 21m), ("CodAgente1", "AG1"), ("CodProyecto", "OBRA7"), ("CodRuta", "R2") })
+				notes.Columns.Add(column, typeof(object)).Table.Rows[0][column] = value;
+			NoteInternal note = ConvertToNoteInternal(data);
+			Assert.Equal(new object[] { 12m, 21m, "AG1", "OBRA7", "R2" }, new object[] { note.TransportAmount, note.TransportPercentVAT, note.Agent1Code, note.ProjectCode, note.RouteCode });
+
+			note.Lines = new List<LineInternal> { new LineInternal { Type = LineType.Product, Code = "ART1", Quantity = 5m, Logistics = new List<LineLogisticInternal> {
+				new LineLogisticInternal { Batch = "L-A", Quantity = 3m }, new LineLogisticInternal { Batch = "L-B", Quantity = 2m } } } };
+			var back = new LineInternal(note.ToNote().Lines[0]);
+			Assert.Equal(new[] { 3m, 2m }, back.Logistics.Select(l => l.Quantity));
 		}
 
 		[Fact]

@@ -65,6 +65,14 @@ namespace Welvitia.Core.Documents.Tests
 		}
 
 		[Fact]
+		public void CalculateIBAN_LongIBAN()
+		{
+			// 31 characters give a numeric form of 45 digits, more than two 18-digit pieces.
+			Assert.Equal("MT84MALT011000012345MTLCAST001S", CalculateIBAN("MT00MALT011000012345MTLCAST001S"));
+			Assert.Null(ValidateIBAN("MT84MALT011000012345MTLCAST001S"));
+		}
+
+		[Fact]
 		public void ValidateBIC_LengthAndCountry()
 		{
 			Assert.Null(ValidateBIC("CAIXESBBXXX"));

@@ -38,7 +38,7 @@ namespace Welvitia.Core.Recurrence.Period
             var next = currentDate;
             this.ValidateModel();
             int d = Day;
-            int months = (currentDate.Month) - (lastExecution.Month);
+            int months = (currentDate.Year - lastExecution.Year) * 12 + currentDate.Month - lastExecution.Month;
             int every1 = every - (months % every);
             if ((months % every == 0) && (currentDate.Day <= d))
             {

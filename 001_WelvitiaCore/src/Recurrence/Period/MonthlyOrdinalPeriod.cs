@@ -48,7 +48,7 @@ namespace Welvitia.Core.Recurrence.Period
             int ordinalNumber = Convert.ValueToInt32(Ordinal);
             DayOfWeek day = DayOfWeek.Value;
             DateTime next;
-            int months = currentDate.Month - lastExecution.Month;
+            int months = (currentDate.Year - lastExecution.Year) * 12 + currentDate.Month - lastExecution.Month;
             int every1;
             if (months % every == 0)
             {
