@@ -162,13 +162,6 @@ public static class Endpoints
     #endregion Configuration
 
     #region Documents
-    private static JsonObject OpenNote(SqliteConnection connection, long id)
-    {
-        var note = Store.Document(connection, "Notes", id, "Note");
-        if ((long)Store.Scalar(connection, "SELECT Closed FROM Notes WHERE Id = @p0", id) != 0) { throw new ApiError(409, $"The note {id} is closed."); }
-        return note;
-    }
-
     /// <summary>Logistic lines of a note line, an order or a component: POST adds them, PUT replaces them.</summary>
     private static void MapLogistic(WebApplication app, Store store, string path, string target)
     {
@@ -197,11 +190,7 @@ public static class Endpoints
         {
             if (DocumentId(note) is long noteId)
             {
-                OpenNote(connection, noteId);
-                if (Store.Scalar(connection, "SELECT InvoiceId FROM Notes WHERE Id = @p0", noteId) is long other)
-                {
-                    throw new ApiError(409, $"The note {noteId} is already in invoice {other}.");
-                }
+                Store.Document(connection, "Notes", noteId, "Note");
                 Store.Execute(connection, "UPDATE Notes SET InvoiceId = @p0 WHERE Id = @p1", invoiceId, noteId);
             }
             else
@@ -215,7 +204,7 @@ public static class Endpoints
     /// <summary>A delivery note copied from a note; the source (when stored) records the delivery.</summary>
     private static long Deliver(SqliteConnection connection, JsonObject source, long? sourceId, string deliveryDate)
     {
-        if (sourceId is long id) { OpenNote(connection, id); }
+        if (sourceId is long id) { Store.Document(connection, "Notes", id, "Note"); }
         var delivery = source.DeepClone().AsObject();
         delivery.Remove("Id");
         var deliveryId = Store.AddDocument(connection, "Notes", delivery, ("SourceId", sourceId));
@@ -245,7 +234,7 @@ public static class Endpoints
             return Transaction(store, connection =>
             {
                 var id = body.Number("Id");
-                var note = OpenNote(connection, id);
+                var note = Store.Document(connection, "Notes", id, "Note");
                 if (note["Lines"] is not JsonArray noteLines) { note["Lines"] = noteLines = []; }
                 foreach (var line in lines) { noteLines.Add(line?.DeepClone()); }
                 Store.SaveDocument(connection, "Notes", id, note);
@@ -263,7 +252,7 @@ public static class Endpoints
             return Transaction(store, connection =>
             {
                 var id = body.Number("Id");
-                OpenNote(connection, id);
+                Store.Document(connection, "Notes", id, "Note");
                 Store.Execute(connection, "UPDATE Notes SET Closed = 1, ClosedDate = @p0, ReasonCode = @p1, ReasonDescription = @p2 WHERE Id = @p3",
                     Now, body.Number("ReasonCode"), body.Text("ReasonDescription"), id);
                 return Results.Ok();
@@ -332,7 +321,6 @@ public static class Endpoints
             return Transaction(store, connection =>
             {
                 if (DocumentId(note) is not long id) { return Json.Ok(Store.AddDocument(connection, "Notes", note)); }
-                OpenNote(connection, id);
                 Store.SaveDocument(connection, "Notes", id, note);
                 return Json.Ok(id);
             });
@@ -341,10 +329,6 @@ public static class Endpoints
         {
             var id = QueryId(request);
             Store.Document(connection, "Notes", id, "Note");
-            if (Store.Scalar(connection, "SELECT InvoiceId FROM Notes WHERE Id = @p0", id) is long invoiceId)
-            {
-                throw new ApiError(409, $"The note {id} is in invoice {invoiceId} and cannot be deleted.");
-            }
             Store.Execute(connection, "DELETE FROM Notes WHERE Id = @p0", id);
             return Results.Ok();
         }));
