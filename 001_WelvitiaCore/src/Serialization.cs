@@ -2,7 +2,6 @@ using Newtonsoft.Json;
 using System.Collections.Generic;
 using System.Data;
 using System.IO;
-using System.Text;
 using System.Xml.Serialization;
 
 namespace Welvitia.Core
@@ -58,95 +57,12 @@ namespace Welvitia.Core
         }
 
         /// <summary>
-        /// Lee una tabla recibida como CSV (RFC 4180: la primera línea son los nombres de las columnas, todas de texto;
-        /// un campo vacío sin comillas es DBNull), como JSON (objeto de <see cref="JsonDataTableConverter"/> o lista de filas)
-        /// o como XML con esquema (DataTable.WriteXml). Un texto vacío da null.
+        /// Lee una tabla recibida en el formato por defecto del servidor: JSON, la lista de filas (cada columna
+        /// toma el tipo de sus valores: número, texto...).
         /// </summary>
         public static DataTable DeserializeDataTable(string text)
         {
-            if (string.IsNullOrWhiteSpace(text)) return null;
-
-            string start = text.TrimStart();
-            if (start.StartsWith("{")) return JsonDeserializeObject<DataTable>(text);
-            if (start.StartsWith("[")) return JsonConvert.DeserializeObject<DataTable>(text);
-            if (start.StartsWith("<"))
-            {
-                DataSet data = new DataSet();
-                data.ReadXml(new StringReader(text), XmlReadMode.ReadSchema);
-                if (data.Tables.Count == 0) return new DataTable();
-                DataTable result = data.Tables[0];
-                data.Tables.Remove(result);
-                return result;
-            }
-
-            List<List<string>> records = ReadCsv(text);
-            DataTable table = new DataTable();
-            foreach (string name in records[0]) table.Columns.Add(name, typeof(string));
-            for (int i = 1; i < records.Count; i++)
-            {
-                DataRow row = table.NewRow();
-                for (int column = 0; column < table.Columns.Count && column < records[i].Count; column++)
-                    row[column] = (object)records[i][column] ?? System.DBNull.Value;
-                table.Rows.Add(row);
-            }
-            table.AcceptChanges();
-
-            return table;
-        }
-
-        private static List<List<string>> ReadCsv(string text)
-        {
-            List<List<string>> records = new List<List<string>>();
-            List<string> record = new List<string>();
-            StringBuilder field = new StringBuilder();
-            bool quoted = false;
-            bool wasQuoted = false;
-
-            void EndField()
-            {
-                record.Add(field.Length == 0 && !wasQuoted ? null : field.ToString());
-                field.Clear();
-                wasQuoted = false;
-            }
-
-            for (int i = 0; i < text.Length; i++)
-            {
-                char c = text[i];
-                if (quoted)
-                {
-                    // A doubled quote inside a quoted field is one quote character.
-                    if (c == '"' && i + 1 < text.Length && text[i + 1] == '"') { field.Append(c); i++; }
-                    else if (c == '"') quoted = false;
-                    else field.Append(c);
-                }
-                else if (c == '"')
-                {
-                    quoted = true;
-                    wasQuoted = true;
-                }
-                else if (c == ',')
-                {
-                    EndField();
-                }
-                else if (c == '\r' || c == '\n')
-                {
-                    if (c == '\r' && i + 1 < text.Length && text[i + 1] == '\n') i++;
-                    EndField();
-                    records.Add(record);
-                    record = new List<string>();
-                }
-                else
-                {
-                    field.Append(c);
-                }
-            }
-            if (field.Length > 0 || wasQuoted || record.Count > 0)
-            {
-                EndField();
-                records.Add(record);
-            }
-
-            return records;
+            return JsonConvert.DeserializeObject<DataTable>(text);
         }
     }
 }

@@ -143,7 +143,8 @@ namespace Welvitia.WebApi.Connection.Tests
             var query = await V1.Management.GetQueryAsync("SELECT Code, Units FROM Stock WHERE Units > 5");
             var table = await V1.Management.GetDataTableAsync("Stock", "Code", "Units < 5", "Code");
 
-            Assert.Equal("B", query.Rows.Cast<DataRow>().Single()["Code"]);
+            // A numeric column comes back as a number.
+            Assert.Equal(new object[] { "B", 9L }, query.Rows.Cast<DataRow>().Single().ItemArray);
             Assert.Equal("A", table.Rows.Cast<DataRow>().Single()["Code"]);
         }
 

@@ -1,5 +1,5 @@
 // Stand-in for the WebApi server: request reading and the response forms its clients read
-// (JSON as Newtonsoft writes it, DataTable as XML with schema, as CSV or as a JSON array of rows,
+// (JSON as Newtonsoft writes it, DataTable as XML with schema or as a JSON array of rows,
 // the server's error body, and a minimal PDF).
 using System.Data;
 using System.Globalization;
@@ -101,7 +101,7 @@ public static class Json
         return rows;
     }
 
-    /// <summary>A DataTable answer: XML with schema (DataTable.WriteXml) when the client accepts XML, CSV when it accepts CSV, else the JSON rows.</summary>
+    /// <summary>A DataTable answer: XML with schema (DataTable.WriteXml) when the client accepts XML, else the JSON rows.</summary>
     public static IResult Table(HttpRequest request, DataTable table)
     {
         if (request.Headers.Accept.ToString().Contains("xml", StringComparison.OrdinalIgnoreCase))
@@ -109,14 +109,6 @@ public static class Json
             using var writer = new StringWriter(CultureInfo.InvariantCulture);
             table.WriteXml(writer, XmlWriteMode.WriteSchema);
             return Results.Content(writer.ToString(), "application/xml", Encoding.UTF8);
-        }
-        if (request.Headers.Accept.ToString().Contains("csv", StringComparison.OrdinalIgnoreCase))
-        {
-            // RFC 4180: a line of column names, then a line per row; a null value is an empty unquoted field.
-            static string Field(object value) => value is null or DBNull ? "" : "\"" + System.Convert.ToString(value, CultureInfo.InvariantCulture).Replace("\"", "\"\"") + "\"";
-            var csv = new StringBuilder(string.Join(",", table.Columns.Cast<DataColumn>().Select(c => Field(c.ColumnName)))).Append("\r\n");
-            foreach (DataRow row in table.Rows) { csv.Append(string.Join(",", row.ItemArray.Select(Field))).Append("\r\n"); }
-            return Results.Content(csv.ToString(), "text/csv", Encoding.UTF8);
         }
         return Ok(Rows(table));
     }

@@ -175,19 +175,11 @@ namespace Welvitia.WebApi.Connection.Helpers
                 {
                     WriteLog("Post", url);
 
-                    // The Accept header is added for XML, CSV and plain text; otherwise the server's
-                    // default format is used.
+                    // The Accept header is added only for XML; otherwise the server's default
+                    // format is used.
                     if (responseFormat == ResponseFormat.Xml)
                     {
                         client.DefaultRequestHeaders.Add("Accept", "application/xml");
-                    }
-                    else if (responseFormat == ResponseFormat.Csv)
-                    {
-                        client.DefaultRequestHeaders.Add("Accept", "text/csv");
-                    }
-                    else if (responseFormat == ResponseFormat.TextPlain)
-                    {
-                        client.DefaultRequestHeaders.Add("Accept", "text/plain");
                     }
                     client.DefaultRequestHeaders.Add(Connection.HeaderApiVersion, ((int)version).ValueToString());
                     client.DefaultRequestHeaders.Add(Connection.HeaderApikey, apiKey);
