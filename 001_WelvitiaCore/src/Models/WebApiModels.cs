@@ -5,7 +5,7 @@ using System.Runtime.Serialization;
 namespace Welvitia.Core.Models
 {
     // Models exchanged with the WebApi (003 request models and the 004 client). Their fields are
-    // defined by the server; only those the code here uses are declared.
+    // defined by the server; only those the client sends or hands back to its callers are declared.
 
     /// <summary>
     /// Suscripción de un webhook a los eventos de una tabla.

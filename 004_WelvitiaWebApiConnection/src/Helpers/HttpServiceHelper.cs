@@ -336,6 +336,7 @@ namespace Welvitia.WebApi.Connection.Helpers
 
                         // The body is copied into memory so the returned stream stays usable after
                         // the response is disposed by the caller's using block.
+                        // A FileStream result is copied into a temporary file instead, deleted when closed.
                         Stream memoryStream = typeof(TResult) == typeof(FileStream) ? new FileStream(Path.GetTempFileName(), FileMode.Create, FileAccess.ReadWrite, FileShare.None, 4096, FileOptions.DeleteOnClose) : new MemoryStream();
                         await r.CopyToAsync(memoryStream);
                         // The position is rewound so the caller reads from the start of the copied
