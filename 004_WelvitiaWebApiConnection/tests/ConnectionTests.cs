@@ -239,7 +239,9 @@ namespace Welvitia.WebApi.Connection.Tests
         [Fact]
         public async Task Note_CreatedReadUpdatedGivenLinesClosedAndDeleted()
         {
-            var id = await V1.Documents.CreateNoteAsync(NewNote("A", "P1"));
+            var note = NewNote("A", "P1");
+            note.Fields = new List<DataField> { F("Collected", new DateTime(2024, 7, 1, 9, 0, 0)) };
+            var id = await V1.Documents.CreateNoteAsync(note);
 
             var read = await V1.Documents.GetNoteAsync(id);
             read.SerialCode = "B";
@@ -249,6 +251,8 @@ namespace Welvitia.WebApi.Connection.Tests
             await V1.Documents.DeleteNoteAsync(id);
 
             Assert.Equal((NoteType.SalesOrder, new DateTime(2024, 3, 1)), (read.Type, read.Date));
+            // A date field is sent as SQL date text and stored as the date it holds.
+            Assert.Equal("2024-07-01 09:00:00", read.Fields.Single().Value);
             Assert.Equal("B", withLines.SerialCode);
             Assert.Equal(new[] { "P1", "P2" }, withLines.Lines.Select(line => line.Code));
             Assert.Equal(HandledExceptionCodes.NotFound, (await Assert.ThrowsAsync<HandledException>(() => V1.Documents.GetNoteAsync(id))).Code);

@@ -318,6 +318,8 @@ public static class Endpoints
         app.MapPost("/Note", async (HttpRequest request) =>
         {
             var note = await Json.Body(request);
+            // Its Fields are stored as /Data stores values.
+            foreach (var field in (note["Fields"] as JsonArray ?? []).OfType<JsonObject>()) { field["Value"] = Json.Value(FieldValue(field["Value"])); }
             return Transaction(store, connection =>
             {
                 if (DocumentId(note) is not long id) { return Json.Ok(Store.AddDocument(connection, "Notes", note)); }
