@@ -39,13 +39,18 @@ Public Class HelperTests
 
     <Fact>
     Public Sub GetInstancesLocal_ListsTheInstalledInstances_DefaultInstanceWithoutName()
-        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("SOFTWARE\Microsoft\Microsoft SQL Server")
-            key.SetValue("InstalledInstances", {"MSSQLSERVER", "SQLEXPRESS"}, Microsoft.Win32.RegistryValueKind.MultiString)
-        End Using
+        Const path = "SOFTWARE\Microsoft\Microsoft SQL Server"
+        Dim made = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(path) Is Nothing
+        Dim key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(path)
+        Dim saved = key.GetValue("InstalledInstances")
         Try
+            key.SetValue("InstalledInstances", {"MSSQLSERVER", "SQLEXPRESS"}, Microsoft.Win32.RegistryValueKind.MultiString)
+
             Assert.Equal({"(local)\", "(local)\SQLEXPRESS"}, HelperSql.GetInstancesLocal())
         Finally
-            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree("SOFTWARE\Microsoft\Microsoft SQL Server")
+            If saved Is Nothing Then key.DeleteValue("InstalledInstances") Else key.SetValue("InstalledInstances", saved, Microsoft.Win32.RegistryValueKind.MultiString)
+            key.Close()
+            If made Then Microsoft.Win32.Registry.LocalMachine.DeleteSubKey(path)
         End Try
     End Sub
 

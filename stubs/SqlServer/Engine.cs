@@ -204,7 +204,7 @@ sealed class Session : ITranslationContext, IDisposable
             case "COMMIT": Commit(); return null;
             case "ROLLBACK": Rollback(); return null;
             case "SET": Set(w); return null;
-            case "EXEC" or "EXECUTE": Exec(w); return null;
+            case "EXEC" or "EXECUTE": Exec(w, p); return null;
             case "BACKUP": Backup(text); return null;
             case "RESTORE" when k1 == "FILELISTONLY": return FileList(text);
             case "RESTORE": Restore(text); return null;
@@ -357,10 +357,12 @@ sealed class Session : ITranslationContext, IDisposable
     }
 
 
-    void Exec(List<Tok> w)
+    void Exec(List<Tok> w, Dictionary<string, object> p)
     {
         string proc = w[1].Text;
-        var args = w.Skip(2).Where(x => x.Kind == K.Str).Select(x => x.Text).ToList();
+        var rest = w.Skip(2).ToList();   // values: literals, or parameters that are not a "@name =" label
+        var args = rest.Where((x, i) => x.Kind == K.Str || x.Kind == K.Param && !(i + 1 < rest.Count && rest[i + 1].Is("=")))
+            .Select(x => x.Kind == K.Str ? x.Text : p[x.Text] as string).ToList();
         switch (proc.ToLowerInvariant())
         {
             case "sp_attach_db":

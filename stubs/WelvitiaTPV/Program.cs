@@ -6,6 +6,7 @@
 //       what SetupTPV's Install does: saves the SQL connection and attaches Data\<SqlDatabase>.MDF.
 // Started without arguments (as UpdateTPV does after an update) it only says which version it is.
 using System;
+using System.Data.SqlClient;
 using System.IO;
 using Microsoft.Win32;
 using UpdateTPV;
@@ -31,7 +32,15 @@ static class Program
             var data = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data");
             try
             {
-                HelperSql.ExecuteNonQuery(string.Format("EXEC sp_attach_db @dbname = N'{0}', @filename1 = N'{1}', @filename2 = N'{2}'", database, Path.Combine(data, database + ".MDF"), Path.Combine(data, database + "_Log.LDF")));
+                using (var conn = new SqlConnection(HelperSql.ConnectionString()))
+                using (var cmd = new SqlCommand("EXEC sp_attach_db @dbname = @dbname, @filename1 = @filename1, @filename2 = @filename2", conn))
+                {
+                    cmd.Parameters.AddWithValue("@dbname", database);
+                    cmd.Parameters.AddWithValue("@filename1", Path.Combine(data, database + ".MDF"));
+                    cmd.Parameters.AddWithValue("@filename2", Path.Combine(data, database + "_Log.LDF"));
+                    conn.Open();
+                    cmd.ExecuteNonQuery();
+                }
             }
             catch (Exception ex)
             {
