@@ -549,7 +549,7 @@ namespace Welvitia.Core
                 {
                     return ((DateTimeOffset)value).LocalDateTime;
                 }
-                else if (ValueToString(value).Length == 8)
+                else if (ValueToString(value).Length == 8 && DateTime.TryParseExact(ValueToString(value), "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, out _))
                 {
                     return new DateTime(
                         ValueToInt16(ValueToString(value).Substring(0, 4)),
@@ -633,7 +633,7 @@ namespace Welvitia.Core
                 {
                     // A DateTime is normalised through ValueToDateTime, so milliseconds are
                     // dropped before the offset is taken from its Kind.
-                    return new DateTimeOffset(ValueToDateTime(value));
+                    return new DateTimeOffset(DateTime.SpecifyKind(ValueToDateTime(value), ((DateTime)value).Kind));
                 }
                 else if (value is string)
                 {
@@ -1441,7 +1441,7 @@ namespace Welvitia.Core
                         value = ValueToEnumObject(property.PropertyType, ValueToInt32Nullable(value));
                         break;
                     case EnumValueType.String:
-                        value = ValueToEnumObject(property.PropertyType, ValueToStringNullable(value));
+                        value = ValueToEnumObject(property.PropertyType, Enum.Parse(property.PropertyType, ValueToStringNullable(value)));
                         break;
                     case EnumValueType.ReferenceValue:
                         value = ReferenceToEnumObject(property.PropertyType, ValueToStringNullable(value));
