@@ -20,7 +20,7 @@ namespace Welvitia.Core
         public override object ReadJson(JsonReader reader, Type objectType, object existingValue, JsonSerializer serializer)
         {
             JObject jObject = JObject.Load(reader);
-            DataSet dataSet = new DataSet();
+            DataSet dataSet = (DataSet)Activator.CreateInstance(objectType);
 
             if (jObject["DataSetName"] != null)
             {
