@@ -15,25 +15,25 @@ namespace Welvitia.Core.Models
         /// Propiedad que contiene el identificador de la configuración regional
         /// </summary>
         [DataMember]
-        public string Name { get; }
+        public string Name { get; private set; }
 
         /// <summary>
         /// Propiedad que especifica la cadena de representación del nombre.
         /// </summary>
         [DataMember]
-        public string DisplayName { get; }
+        public string DisplayName { get; private set; }
 
         /// <summary>
         /// Propiedad que especifica el nombre de la referencia del objeto.
         /// </summary>
         [DataMember]
-        public string EnglishName { get; }
+        public string EnglishName { get; private set; }
 
         /// <summary>
         /// Propiedad que calcula la cadena de representación de la cadena.
         /// </summary>
         [DataMember]
-        public string NativeName { get; }
+        public string NativeName { get; private set; }
 
         /// <summary>
         /// Método constructor que inicializa los valores para el objeto
