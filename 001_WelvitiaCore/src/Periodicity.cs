@@ -83,10 +83,10 @@ namespace Welvitia.Core
                 case PeriodicityType.Daily:
                     // Counts only activated weekdays. Example: RepeatEvery 2 with weekdays active,
                     // from Friday, skips Saturday and Sunday and lands on Tuesday. With no day
-                    // active the loop ends after RepeatEvery + 7 days. A RepeatEvery of 0 or less
-                    // still moves one day.
+                    // active the loop ends after about one week per repeat plus a week. A RepeatEvery
+                    // of 0 or less still moves one day.
                     int count = 0;
-                    for (int i = 1; i <= (RepeatEvery + 7); i++)
+                    for (int i = 1; i <= Math.Max(RepeatEvery + 7, RepeatEvery * 7 + 7); i++)
                     {
                         date = date.AddDays(1);
                         if (DayActivated(date)) count++;
