@@ -52,7 +52,7 @@ namespace Welvitia.Core.Recurrence
             int days = currentDate.Subtract(lastExecution).Days;            
             if (days % Every == 0)
             {
-                nextDay = Every;
+                nextDay = days + Every;
             }
             else
             {
