@@ -87,7 +87,7 @@ namespace Welvitia.Core.Recurrence
         {
             this.ValidateModel();            
             DayOfWeek day;
-            int days = (currentDate.Subtract(lastExecution).Days) / 7;
+            int days = (StartOfWeek(currentDate).Subtract(StartOfWeek(lastExecution)).Days) / 7;
             if (days % Every == 0)
             {
                 if (DaysOfWeek.Any(c => AdapterDay(c) > AdapterDay(currentDate.DayOfWeek)))
@@ -96,7 +96,7 @@ namespace Welvitia.Core.Recurrence
                     return currentDate.AddDays(AdapterDay(day) - AdapterDay(currentDate.DayOfWeek));
                 }
             }
-            currentDate = currentDate.AddDays(7 * Every);
+            currentDate = currentDate.AddDays(7 * (Every - (days % Every)));
             day = DaysOfWeek.OrderBy(c => AdapterDay(c)).First();
             return currentDate.AddDays(AdapterDay(day) - AdapterDay(currentDate.DayOfWeek));
         }
@@ -109,8 +109,13 @@ namespace Welvitia.Core.Recurrence
         public bool ValidateDate(DateTime date)
         {
             this.ValidateModel();
-            DateTime lastDate = date.AddDays(-1);
-            return GetNextDate(lastDate, lastDate).Date == date.Date;
+            return DaysOfWeek.Contains(date.DayOfWeek);
+        }
+
+        private DateTime StartOfWeek(DateTime date)
+        {
+            int diff = ((int)date.DayOfWeek - (int)FirstDayOfWeek + 7) % 7;
+            return date.Date.AddDays(-diff);
         }
 
         private int AdapterDay(DayOfWeek day)
