@@ -232,7 +232,7 @@ namespace Welvitia.Core
 		/// </summary>
 		public static DateTimeOffset ApplyTimeZone(DateTime date, TimeZoneInfo timeZone)
 		{
-			if (timeZone == null) return DateTime.MinValue;
+			if (timeZone == null) return DateTimeOffset.MinValue;
 
 			TimeSpan offset;
 
