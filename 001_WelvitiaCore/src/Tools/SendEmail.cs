@@ -286,12 +286,15 @@ namespace Welvitia.Core.Tools
 
         #region IDisposable
         /// <summary>
-        /// Only drops the references. Afterwards any member that touches the message or client
-        /// throws NullReferenceException.
+        /// Disposes the message and client and drops the references. Afterwards any member that
+        /// touches the message or client throws NullReferenceException.
         /// </summary>
         protected virtual void Dispose(bool disposing) {
             if (!disposedValue) {
-                if (disposing) { }
+                if (disposing) {
+                    emailData?.Dispose();
+                    smtpServer?.Dispose();
+                }
                 emailData = null;
                 smtpServer = null;
             }
