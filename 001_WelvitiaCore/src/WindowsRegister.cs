@@ -221,7 +221,7 @@ namespace Welvitia.Core
         {
             try
             {
-                RegistryKey key = registryKey.OpenSubKey(subkey, true);
+                RegistryKey key = registryKey.CreateSubKey(subkey);
                 key.SetValue(name, value);
                 key.Close();
             }

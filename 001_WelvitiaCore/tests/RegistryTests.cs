@@ -36,9 +36,10 @@ namespace Welvitia.Core.Tests
                 WindowsRegister.Save(Registry.CurrentUser, subkey, "Port", 1433);
                 Assert.Equal(1433, WindowsRegister.Read(Registry.CurrentUser, subkey, "Port"));
                 Assert.Equal("d", WindowsRegister.Read(Registry.CurrentUser, subkey, "Missing", "d"));
-                // A key that does not exist cannot be read or written.
+                // A key that does not exist cannot be read; saving to it creates it.
                 Assert.ThrowsAny<Exception>(() => WindowsRegister.Read(Registry.CurrentUser, subkey + "\\No", "Port"));
-                Assert.ThrowsAny<Exception>(() => WindowsRegister.Save(Registry.CurrentUser, subkey + "\\No", "Port", 1));
+                WindowsRegister.Save(Registry.CurrentUser, subkey + "\\No", "Port", 1);
+                Assert.Equal(1, WindowsRegister.Read(Registry.CurrentUser, subkey + "\\No", "Port"));
             }
             finally
             {
