@@ -328,7 +328,7 @@ namespace Welvitia.Core
         {
             do
             {
-                DataView details = new DataView(dataDetails, string.Format("Anulado = {0} AND Fecha={1}", Data.ToDataViewBoolean(false), Data.ToDataViewDate(dateStart)), null, DataViewRowState.CurrentRows);
+                DataView details = new DataView(dataDetails, (dataDetails.Columns.Contains("Anulado") ? string.Format("Anulado = {0} AND ", Data.ToDataViewBoolean(false)) : "") + string.Format("Fecha={0}", Data.ToDataViewDate(dateStart)), null, DataViewRowState.CurrentRows);
                 bool hasConflict1 = false;
                 bool hasConflict2 = false;
 
