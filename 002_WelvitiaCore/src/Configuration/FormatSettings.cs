@@ -396,6 +396,7 @@ namespace Welvitia.Core.Configuration
                                     // A second ";" takes everything after it verbatim as the zero
                                     // text and does not advance mode further.
                                     Numeric.StringZero = format.Substring(i);
+                                    i = format.Length;
                                     break;
                                 }
                                 mode++;
