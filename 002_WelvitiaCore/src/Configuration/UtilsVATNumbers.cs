@@ -384,6 +384,9 @@ namespace Welvitia.Core.Configuration
                         break;
                     default:
                         controlEnd = codeSum.ToString();
+                        // C, D, F, G, J, U y V admiten como control un dígito o una letra
+                        if ("CDFGJUV".IndexOf(controlCode) != -1 && char.IsLetter(vatNumber[8]))
+                            controlEnd = "JABCDEFGHI"[codeSum].ToString();
                         break;
                 }
 
