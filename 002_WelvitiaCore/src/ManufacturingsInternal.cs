@@ -181,8 +181,8 @@ namespace Welvitia.Core {
                                 }
                             }
                             // Grosses up for loss. Example: 10 at 20% loss gives 12.5. A
-                            // PercentLoss of 100 divides by zero.
-                            component.Quantity = quantityManufactured / (Decimal.One - ((component.PercentLoss ?? 0) / 100));
+                            // PercentLoss of 100 gives 0, as in the unflagged path.
+                            component.Quantity = (component.PercentLoss ?? 0) == 100 ? 0 : quantityManufactured / (Decimal.One - ((component.PercentLoss ?? 0) / 100));
                             if (component.Indivisible) {
                                 component.Quantity = Manufacturings.CalculateQuantityIndivisible(component.Quantity);
                             }
