@@ -273,9 +273,9 @@ namespace Welvitia.Core.Models
 
             ReDraw = true;
             Nueva = true;
-            Printable = true;
+            Printable = line.Printable;
             FactorCalculo = 1M;
-            PrintingDetail = LinePrintingDetail.WithArticles;
+            PrintingDetail = line.PrintingDetail;
         }
 
         public Line ToLine()
