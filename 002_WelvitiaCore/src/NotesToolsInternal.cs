@@ -191,15 +191,15 @@ namespace Welvitia.Core {
 					totalLine.AmountDiscount += line.AmountDiscount * line.Quantity * line.FactorCalculo;
 					totalLine.AmountLine += line.AmountLine;
 					// Adds the child amount spread over the parent's quantity. A parent with
-					// quantity zero makes this divide by zero and throw.
-					totalLine.PrecioUnitario += line.AmountLine / totalLine.Quantity;
+					// quantity zero receives nothing here.
+					if (totalLine.Quantity != decimal.Zero) totalLine.PrecioUnitario += line.AmountLine / totalLine.Quantity;
 					totalLine.AmountVAT += line.AmountVAT;
 					totalLine.AmountSpecialVAT += line.AmountSpecialVAT;
 					totalLine.AmountRetailPrice += (line.AmountLine + line.AmountVAT);
 					totalLine.PriceTaxCurrency += Convert.ValueToRoundDecimal(line.PriceTaxCurrency * line.Quantity, note.DecimalsCurrencyForeign);
 					totalLine.PriceCurrency += Convert.ValueToRoundDecimal(line.PriceCurrency * line.Quantity, note.DecimalsCurrencyForeign);
 					totalLine.AmountLineCurrency += line.AmountLineCurrency;
-					totalLine.CosteParametrizado += line.CosteParametrizado / totalLine.Quantity;
+					if (totalLine.Quantity != decimal.Zero) totalLine.CosteParametrizado += line.CosteParametrizado / totalLine.Quantity;
 					if (note.Type == NoteType.PresupuestoCliente && line.AmountLine != decimal.Zero) {
 						// Only for certifications with a non-zero amount: the parent collects the
 						// full amount (price × quantity) in ImporteCertificacion and the certified
