@@ -211,7 +211,7 @@ namespace Welvitia.Core
 
                 // A step begins whenever the group value changes, ignoring case. Rows must be
                 // pre-sorted by group, or the same group will split into several steps.
-                if (dataItems.Columns.Contains(groupColumn))
+                if (groupColumn != null && dataItems.Columns.Contains(groupColumn))
                 {
                     // Without a matching group column, every item stays at STEP='0' with an empty
                     // step text.
