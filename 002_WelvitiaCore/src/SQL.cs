@@ -269,8 +269,8 @@ namespace Welvitia.Core
         {
             string queryRes = null;
             // queryAlias is inserted into the pattern unescaped. The alias must be followed by
-            // whitespace or a comma, so an alias at the very end of the text is not matched.
-            string pattern = @"\(<<(?<exp>\d*)>>\)\s*AS\s*(" + queryAlias + @"|\[" + queryAlias + @"])[\s,]";
+            // whitespace, a comma or the end of the text.
+            string pattern = @"\(<<(?<exp>\d*)>>\)\s*AS\s*(" + queryAlias + @"|\[" + queryAlias + @"])(?:[\s,]|$)";
             Match match = Regex.Match(expression, pattern, RegexOptions.IgnoreCase | RegexOptions.Multiline);
             if (match.Groups["exp"].Success)
             {                
