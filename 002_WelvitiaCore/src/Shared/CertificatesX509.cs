@@ -144,8 +144,9 @@ namespace Welvitia.Core.Shared
                     continue;
                 }
 
-                // A repeated attribute name makes Add throw.
-                subjects.Add(values[0], values[1]);
+                // A repeated attribute name keeps its first value.
+                if (!subjects.ContainsKey(values[0]))
+                    subjects.Add(values[0], values[1]);
             }
 
             // Organisation takes priority over common name; with neither, CompanyName stays empty.
