@@ -93,7 +93,7 @@ namespace Welvitia.Core.Tools
                     // through LoadCompleted.
                     var ex = new QueryCompletedEventArgs();
                     ex.Data = new DataSet();
-                    DataTable t = eData.Data.Copy();
+                    DataTable t = eData.Data?.Copy() ?? new DataTable();
                     ex.Data.Tables.Add(t);
                     ex.Data.Tables[0].TableName= tableName;
                     OnExecuteCompleted(ex);
@@ -114,8 +114,8 @@ namespace Welvitia.Core.Tools
             bool ready = false;
             while (!ready)
             {
-                // Blocks with zero rows are retried on later passes, as are unloaded ones.
-                foreach (var expression in expressions.Where(x => (x.Data == null || x.Data.Rows.Count==0) && x.TableName!=tableNameParent))
+                // Only blocks that are not loaded yet are tried on later passes.
+                foreach (var expression in expressions.Where(x => x.Data == null && x.TableName!=tableNameParent))
                 {
                     // An optional block waits until some non-optional block has data.
                     bool canExecute = ((expression.Optional && expressions.Any(c => !c.Optional && c.Data != null))) || !expression.Optional;
@@ -396,7 +396,7 @@ namespace Welvitia.Core.Tools
                     operador = m.Groups["operator"].Value.Trim();
                 }
                 dependencies.Add(new ExpressionDependencyModel { FieldName = fieldName,TableName = tableName, Operator = operador,
-                    OriginalDependencyExpression = originalDependencyExpression.Replace(operador,"").Trim(), dataExpression = de});
+                    OriginalDependencyExpression = (operador.Length > 0 ? originalDependencyExpression.Replace(operador,"") : originalDependencyExpression).Trim(), dataExpression = de});
             }
             return dependencies;
         }
