@@ -18,7 +18,7 @@ namespace Welvitia.Core.Tools
         {
             // Newlines become spaces because the pattern's "." does not cross line breaks, so a
             // JSON list split over lines would otherwise not match.
-            stringExpression = stringExpression.Trim().Replace(Environment.NewLine, " ");
+            stringExpression = stringExpression.Trim().Replace("\r\n", " ").Replace('\r', ' ').Replace('\n', ' ');
 
             List<RelationExpressionModel> relationsCollection = new List<RelationExpressionModel>();
 
