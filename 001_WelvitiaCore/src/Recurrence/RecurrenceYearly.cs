@@ -78,7 +78,7 @@ namespace Welvitia.Core.Recurrence
         public bool ValidateDate(DateTime date)
         {
             DateTime lastDate = date.AddDays(-1);
-            return GetNextDate(lastDate, lastDate).Date == date.Date;
+            return GetNextDate(date, lastDate).Date == date.Date;
         }
 
         /// <summary>
