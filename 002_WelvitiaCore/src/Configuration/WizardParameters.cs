@@ -626,7 +626,7 @@ namespace Welvitia.Core.Configuration
         private string GetSentenceSQL(string sentence, DataSet dataParametersWizard, DataSet dataParametersCompany)
         {
             string pattern = @"(?<PrmInf><\? (?:"".*?""|'.*?'|[^'"">]+)*>(?<expresion>.*?)</\?>)|(?<PrmEmp><@ (?:"".*?""|'.*?'|[^'"">]+)*>(?<expresion>.*?)</@>)|(?<Comentarios><!--.*?-->)";
-            sentence = sentence.Replace(Environment.NewLine, " ");
+            sentence = sentence.Replace("\r\n", " ").Replace('\r', ' ').Replace('\n', ' ');
 
             Match match = Regex.Match(sentence, pattern, RegexOptions.IgnoreCase | RegexOptions.Multiline);
             while (match.Success)
