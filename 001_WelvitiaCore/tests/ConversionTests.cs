@@ -42,6 +42,7 @@ namespace Welvitia.Core.Tests
         {
             Assert.Equal(new DateTime(2024, 3, 15, 14, 30, 45), WConvert.ValueToDateTime("2024-03-15 14:30:45.250"));
             Assert.Equal(new DateTime(2024, 3, 15), WConvert.ValueToDateTime("20240315"));
+            Assert.Null(WConvert.ValueToDateTimeNullable("ABCDEFGH"));
             Assert.Equal(new DateTime(1, 1, 1, 14, 30, 0), WConvert.ValueToDateTime("14:30"));
             Assert.Equal(new DateTime(1, 1, 1, 14, 30, 0), WConvert.ValueToTime(new DateTime(2024, 1, 1, 14, 30, 45)));
             // Date of one value, hour and minute of the other.

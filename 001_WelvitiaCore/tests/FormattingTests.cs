@@ -104,6 +104,9 @@ namespace Welvitia.Core.Tests
             Assert.Equal("€", parsed.Numeric.SymbolCurrency);
             Assert.Equal(FormatNegativeStyle.Parenthesis, parsed.Numeric.StyleNegative);
             Assert.Equal(format, parsed.GetFormatNumeric());
+            // The third section is the zero text only; its "-" does not change the negative style.
+            var zeroText = new FormatSettings("#,##0.00;(#,##0.00);-");
+            Assert.Equal(new object[] { FormatNegativeStyle.Parenthesis, "-" }, new object[] { zeroText.Numeric.StyleNegative, zeroText.Numeric.StringZero });
 
             Assert.Equal("yyyy-MM-dd", new FormatDate { DateOrder = FormatDateOrder.YearMonthDay, Separator = "-" }.GetFormat());
             Assert.Equal("hh.mm tt", new FormatTime { Separator = ".", StyleSecond = FormatValueStyle.None, StyleModeHours = FormatHoursMode.Hours12, StyleAmPm = FormatAmPmStyle.After }.GetFormat());

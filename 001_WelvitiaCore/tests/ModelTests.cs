@@ -26,6 +26,7 @@ namespace Welvitia.Core.Tests
             [Column("Estado"), EnumValueType(EnumValueType.ReferenceValue)] public NoteStatus Status { get; set; }
             [Column("Tipo"), EnumValueType(EnumValueType.Value)] public NoteType Type { get; set; }
             [Column("Canal"), EnumValueType(EnumValueType.ReferenceName)] public Channel Channel { get; set; }
+            [NotMapped, EnumValueType(EnumValueType.String)] public Channel ChannelName { get; set; }
             [Column("Fecha"), DataType(DataType.Date)] public DateTime? Date { get; set; }
             [Column("Notas"), Required, StringLength(3)] public string Remarks { get; set; }
             [NotMapped] public string Display { get; set; }
@@ -64,6 +65,7 @@ namespace Welvitia.Core.Tests
             Assert.Equal(Channel.Web, Convert.ReferenceNameToEnum<Channel>("WEB"));
             Assert.False(Convert.ContainsReferenceNameInEnum<Channel>("phone"));
             Assert.Throws<NotImplementedException>(() => Channel.Phone.ToReferenceName());
+            Assert.Equal(Channel.Shop, Convert.PropertyValueFromEnumValueTypeAttribute(typeof(NoteRow).GetProperty("ChannelName"), "Shop"));
             Assert.Equal(PropertyDocumentType.Supplier, PortfolioMovementOrigin.AddSupplierPayment.ToPropertyDocument());
             Assert.Throws<NotImplementedException>(() => PortfolioMovementOrigin.Unknown.ToPropertyDocument());
 

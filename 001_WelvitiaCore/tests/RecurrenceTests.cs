@@ -41,6 +41,15 @@ namespace Welvitia.Core.Tests
             Assert.IsType<RecurrenceWeekly>(copy.RecurrencePattern);
             Assert.Equal(Utc(3, 18, 8), copy.GetNextExecutionUTC(Utc(3, 14, 9)));
             Assert.Null(RecurrenceTask.DeserializeFromJson(" "));
+
+            // Every 2 weeks from the week of Monday 11/03/2024: the next run is in the week of 25/03,
+            // whether asked early in the week after or late in it; a chosen Monday is a valid day.
+            var fortnightly = new RecurrenceWeekly { Every = 2, FirstDayOfWeek = DayOfWeek.Monday, DaysOfWeek = new List<DayOfWeek> { DayOfWeek.Monday, DayOfWeek.Thursday } };
+            Assert.Equal(new DateTime(2024, 3, 25), fortnightly.GetNextDate(new DateTime(2024, 3, 14), new DateTime(2024, 3, 18)));
+            Assert.Equal(new DateTime(2024, 3, 25), fortnightly.GetNextDate(new DateTime(2024, 3, 11), new DateTime(2024, 3, 22)));
+            Assert.True(fortnightly.ValidateDate(new DateTime(2024, 3, 18)));
+            // Every 2 days, 10 days after the last run: 2 days from now, not 2 days after the last run.
+            Assert.Equal(new DateTime(2024, 3, 13), new RecurrenceDaily { Every = 2 }.GetNextDate(new DateTime(2024, 3, 1), new DateTime(2024, 3, 11)));
         }
 
         [Fact]
@@ -55,6 +64,9 @@ namespace Welvitia.Core.Tests
 
             var lastFriday = new RecurrenceMonthly { Every = 1, Period = new MonthlyOrdinalPeriod { Ordinal = Ordinals.Last, DayOfWeek = DayOfWeek.Friday } };
             Assert.True(lastFriday.ValidateDate(new DateTime(2024, 3, 29)));
+            var firstOfEveryOtherMonth = new RecurrenceMonthly { Every = 2, Period = new MonthlyDayPeriod { Day = 1 } };
+            Assert.True(firstOfEveryOtherMonth.ValidateDate(new DateTime(2024, 3, 1)));
+            Assert.False(firstOfEveryOtherMonth.ValidateDate(new DateTime(2024, 3, 2)));
             Assert.Equal(new DateTime(2024, 4, 26), lastFriday.GetNextDate(new DateTime(2024, 3, 29), new DateTime(2024, 3, 29)));
             var secondTuesday = new RecurrenceMonthly { Every = 1, Period = new MonthlyOrdinalPeriod { Ordinal = Ordinals.Second, DayOfWeek = DayOfWeek.Tuesday } };
             Assert.Equal(new DateTime(2024, 4, 9), secondTuesday.GetNextDate(new DateTime(2024, 3, 13), new DateTime(2024, 3, 13)));

@@ -50,6 +50,8 @@ namespace Welvitia.Core.Tests
             var weekdays = new Periodicity { Type = PeriodicityType.Daily, RepeatEvery = 2, DayMonday = true, DayTuesday = true, DayWednesday = true, DayThursday = true, DayFriday = true };
             // From Friday 15/03/2024, two active days later skips the weekend: Tuesday.
             Assert.Equal(new DateTime(2024, 3, 19), weekdays.NextDate(new DateTime(2024, 3, 15)));
+            // One active day a week: the second Monday after Friday 15/03/2024.
+            Assert.Equal(new DateTime(2024, 3, 25), new Periodicity { Type = PeriodicityType.Daily, RepeatEvery = 2, DayMonday = true }.NextDate(new DateTime(2024, 3, 15)));
 
             var fortnightly = new Periodicity { Type = PeriodicityType.Weekly, RepeatEvery = 2, DayWednesday = true };
             Assert.Equal(new DateTime(2024, 3, 27), fortnightly.NextDate(new DateTime(2024, 3, 13)));

@@ -91,6 +91,11 @@ namespace Welvitia.Core.Documents.Tests
 			Assert.Equal(2, warnings.Count);
 			Assert.Equal(string.Format(Resources.Calendar_ScheduleConflict, string.Format(Resources.Calendar_Between, "08:00", "16:00")), warnings[1]);
 			Assert.Equal(string.Format(Resources.Calendar_ScheduleConflict, string.Format(Resources.Calendar_Between, "10:00", "14:00")), warnings[2]);
+
+			// A calendar read without the Anulado column is checked the same way.
+			source.Columns.Remove("Anulado");
+			detail = new CalendarsInternal().GenerateTableDetails(CalendarKind.Personnel, new DateTime(2026, 3, 2), new DateTime(2026, 3, 3), null, "E1", source, true, true);
+			Assert.Equal(2, detail.Rows.Cast<DataRow>().Count(r => !r.IsNull("Avisos")));
 		}
 	}
 }

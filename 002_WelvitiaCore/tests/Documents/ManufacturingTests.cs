@@ -52,6 +52,11 @@ namespace Welvitia.Core.Documents.Tests
 			calculator.CalculateComponents(order, false);
 			Assert.Equal(10m, order.Quantity);
 			Assert.Equal(new[] { 25m, 25m, 5m }, new[] { flagged.Quantity, flagged.QuantityToConsume, flagged.QuantityLoss });
+
+			// A flagged component lost in full yields nothing and is scaled to 0, as an unflagged one.
+			var lost = new ManufacturingOrderComponentInternal { Quantity = 12.5m, FactorQuantity = 2m, PercentLoss = 100m, CalculateManufactured = true };
+			calculator.CalculateComponents(new ManufacturingOrderInternal { Quantity = 10m, Components = new List<ManufacturingOrderComponentInternal> { lost } }, false);
+			Assert.Equal(0m, lost.Quantity);
 		}
 
 		[Fact]

@@ -127,6 +127,11 @@ namespace Welvitia.Core.Documents.Tests
 			Assert.Equal(new[] { 1, 2, 3 }, GetDirectDescendantsLine(note.Lines, 0).Select(l => note.Lines.IndexOf(l)));
 			SetNumOrdenPadre(note.Lines);
 			Assert.Equal(new int?[] { null, 1, 1, 1, null, 5 }, note.Lines.Select(l => l.NumOrdenPadre));
+
+			// A chapter of quantity 0 still sums its lines.
+			var empty = new LineInternal { Type = LineType.Chapter, Code = "CAP0", Quantity = 0m };
+			Calculate(Note(empty, Product("A", 2m, 50m, "G21", 21m)));
+			Assert.Equal(100m, empty.AmountLine);
 		}
 
 		[Fact]

@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Linq;
+using System.Text.RegularExpressions;
 using Welvitia.Core.Models;
 using Welvitia.Core.Properties;
 using Xunit;
@@ -43,6 +44,8 @@ namespace Welvitia.Core.Documents.Tests
 			// Free text without a limit gets 2048 characters on 4 rows.
 			var noLimit = Items(); noLimit.Rows[2]["Maximo"] = DBNull.Value;
 			Assert.Contains("LENGTH='2048' ROWS='4' STEP='2' STEPCAPTION='' STEPTEXT='Final'", new QualityQuestionnaires().GetWizardExpression(noLimit, null, "Grupo"));
+			// Without a group column every item stays on step 0.
+			Assert.Equal(4, Regex.Matches(new QualityQuestionnaires().GetWizardExpression(Items()), "STEP='0' STEPCAPTION='' STEPTEXT='' ").Count);
 		}
 
 		[Fact]

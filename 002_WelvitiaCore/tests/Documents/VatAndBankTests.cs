@@ -33,6 +33,8 @@ namespace Welvitia.Core.Documents.Tests
 			// Q2826000: 4+4+0+0 + 8+6+0 = 22 -> 8 -> letter H for Q entities.
 			Assert.True(ValidateVATNumberSpanish("Q2826000H"));
 			Assert.False(ValidateVATNumberSpanish("Q28260008"));
+			// G entities may end in the digit or the letter.
+			Assert.True(ValidateVATNumberSpanish("G2826000H") && ValidateVATNumberSpanish("G28260008"));
 			Assert.False(ValidateVATNumberSpanishForCompany("I58818501"));
 			Assert.False(ValidateVATNumberSpanishForCompany("A5881850"));
 		}

@@ -85,6 +85,7 @@ namespace Welvitia.Core.Tools.Tests
 
             X509Certificate2 valid = SelfSigned("CN=Solo Nombre", DateTime.Now.AddDays(-1), DateTime.Now.AddDays(30));
             Assert.Equal("Solo Nombre", CertificatesX509.GetProperties(valid).CompanyName);
+            Assert.Equal("Dos Unidades", CertificatesX509.GetProperties(SelfSigned("CN=Dos Unidades, OU=Ventas, OU=Madrid", DateTime.Now.AddDays(-1), DateTime.Now.AddDays(30))).CompanyName);
             var publicOnly = new X509Certificate2(valid.RawData);
             Assert.Equal(R.Certificate_NotHasPrivateKey, Assert.Throws<HandledException>(() => CertificatesX509.CheckCertificateIsValid(publicOnly, false)).Message);
             // A self-signed root is not trusted, so the chain check refuses it.

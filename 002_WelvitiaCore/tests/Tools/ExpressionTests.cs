@@ -3,6 +3,7 @@ using System.Collections.Generic;
 using System.Data;
 using System.Globalization;
 using System.Linq;
+using System.Threading.Tasks;
 using Welvitia.Core.Exceptions;
 using Welvitia.Core.Models;
 using Welvitia.Core.Tools;
@@ -169,6 +170,34 @@ namespace Welvitia.Core.Tools.Tests
             Assert.Equal(new[] { "SELECT Id FROM Clientes", "SELECT Total FROM Ventas WHERE IdCliente = (1)", "SELECT Total FROM Ventas WHERE IdCliente = (2)" }, sentences);
             Assert.Equal(2, loads);
             Assert.Equal("Clientes", result.Tables.Cast<DataTable>().Single().TableName);
+        }
+
+        [Fact]
+        public void QueryExpressionHandlesEmptyResultsAndMarkersWithoutOperator()
+        {
+            var sentences = new List<string>();
+            DataSet result = null;
+            var query = new QueryExpression();
+            query.QueryRequested += (s, e) =>
+            {
+                sentences.Add(e.Sentence);
+                if (e.Sentence == "EMPTY") e.Data = Table("X", typeof(int));
+                else if (e.Sentence != "NONE") e.Data = Table("X", typeof(int), 7);
+            };
+            query.ExecuteCompleted += (s, e) => result = e.Data;
+
+            // A marker after a comma has no operator and is filled all the same.
+            query.Execute("<SQL name='A'>SELECT 1</SQL><SQL name='B'>SELECT 2,{#A.X}</SQL>");
+            Assert.Equal("SELECT 2,(7)", sentences.Last());
+
+            // A driving query that gives no table completes with an empty one.
+            query.Execute("<SQL name='Clientes' byrow=true>NONE</SQL><SQL name='Ventas'>SELECT {#Clientes.X}</SQL>");
+            Assert.Equal(0, result.Tables["Clientes"].Rows.Count);
+
+            // A block that never loads ends the run with an error, though another block came back empty.
+            var run = Task.Run(() => Assert.Throws<HandledException>(() => query.Execute("<SQL name='A'>EMPTY</SQL><SQL name='B'>NONE</SQL>")));
+            Assert.True(run.Wait(TimeSpan.FromSeconds(30)));
+            Assert.Equal(R.QueryExpression_ErrorEvaluatingExpression, run.Result.Message);
         }
 
         [Fact]

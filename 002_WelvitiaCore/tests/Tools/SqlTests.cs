@@ -34,6 +34,7 @@ namespace Welvitia.Core.Tools.Tests
             Assert.Equal(sql, SQL.ComposeFromQueries(queries));
             Assert.Equal("SELECT a FROM (SELECT a FROM T) AS x", SQL.FindQueryByAlias(sql, "y"));
             Assert.Equal(sql, SQL.FindQueryByAlias(sql, "z"));
+            Assert.Equal("SELECT a FROM T", SQL.FindQueryByAlias("SELECT * FROM (SELECT a FROM T) AS x", "x"));
         }
 
         [Fact]
