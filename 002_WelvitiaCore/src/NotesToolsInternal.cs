@@ -969,18 +969,18 @@ namespace Welvitia.Core {
 				note.PercentVAT6 = decimal.Zero;
 				note.PercentSpecialVAT6 = decimal.Zero;
 			}
-			bool order;
+			bool sorted;
 			do {
-				order = true;
+				sorted = true;
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT2) && note.PercentVAT1 > note.PercentVAT2) {
-					string string1 = note.CodeVAT2;
-					decimal decimal1 = note.PercentVAT2;
+					string code = note.CodeVAT2;
+					decimal percentVAT = note.PercentVAT2;
 					decimal percentSpecialVAT = note.PercentSpecialVAT2;
-					decimal decimal2 = note.AmountVAT2;
+					decimal amountVAT = note.AmountVAT2;
 					decimal specialAmount = note.AmountSpecialVAT2;
-					decimal decimal3 = note.AmountGross2;
-					decimal currencyAmountGross22 = note.CurrencyAmountGross2;
-					decimal currencyAmountVAT22 = note.CurrencyAmountVAT2;
+					decimal amountGross = note.AmountGross2;
+					decimal currencyAmountGross = note.CurrencyAmountGross2;
+					decimal currencyAmountVAT = note.CurrencyAmountVAT2;
 					note.CodeVAT2 = note.CodeVAT1;
 					note.PercentVAT2 = note.PercentVAT1;
 					note.PercentSpecialVAT2 = note.PercentSpecialVAT1;
@@ -989,25 +989,25 @@ namespace Welvitia.Core {
 					note.AmountGross2 = note.AmountGross1;
 					note.CurrencyAmountGross2 = note.CurrencyAmountGross1;
 					note.CurrencyAmountVAT2 = note.CurrencyAmountVAT1;
-					note.CodeVAT1 = string1;
-					note.PercentVAT1 = decimal1;
+					note.CodeVAT1 = code;
+					note.PercentVAT1 = percentVAT;
 					note.PercentSpecialVAT1 = percentSpecialVAT;
-					note.AmountVAT1 = decimal2;
+					note.AmountVAT1 = amountVAT;
 					note.AmountSpecialVAT1 = specialAmount;
-					note.AmountGross1 = decimal3;
-					note.CurrencyAmountGross1 = currencyAmountGross22;
-					note.CurrencyAmountVAT1 = currencyAmountVAT22;
-					order = false;
+					note.AmountGross1 = amountGross;
+					note.CurrencyAmountGross1 = currencyAmountGross;
+					note.CurrencyAmountVAT1 = currencyAmountVAT;
+					sorted = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT3) && note.PercentVAT2 > note.PercentVAT3) {
-					string string1 = note.CodeVAT2;
-					decimal decimal1 = note.PercentVAT2;
+					string code = note.CodeVAT2;
+					decimal percentVAT = note.PercentVAT2;
 					decimal percentSpecialVAT = note.PercentSpecialVAT2;
-					decimal decimal2 = note.AmountVAT2;
+					decimal amountVAT = note.AmountVAT2;
 					decimal specialAmount = note.AmountSpecialVAT2;
-					decimal decimal3 = note.AmountGross2;
-					decimal currencyAmountGross22 = note.CurrencyAmountGross2;
-					decimal currencyAmountVAT22 = note.CurrencyAmountVAT2;
+					decimal amountGross = note.AmountGross2;
+					decimal currencyAmountGross = note.CurrencyAmountGross2;
+					decimal currencyAmountVAT = note.CurrencyAmountVAT2;
 					note.CodeVAT2 = note.CodeVAT3;
 					note.PercentVAT2 = note.PercentVAT3;
 					note.PercentSpecialVAT2 = note.PercentSpecialVAT3;
@@ -1016,25 +1016,25 @@ namespace Welvitia.Core {
 					note.AmountGross2 = note.AmountGross3;
 					note.CurrencyAmountGross2 = note.CurrencyAmountGross3;
 					note.CurrencyAmountVAT2 = note.CurrencyAmountVAT3;
-					note.CodeVAT3 = string1;
-					note.PercentVAT3 = decimal1;
+					note.CodeVAT3 = code;
+					note.PercentVAT3 = percentVAT;
 					note.PercentSpecialVAT3 = percentSpecialVAT;
-					note.AmountVAT3 = decimal2;
+					note.AmountVAT3 = amountVAT;
 					note.AmountSpecialVAT3 = specialAmount;
-					note.AmountGross3 = decimal3;
-					note.CurrencyAmountGross3 = currencyAmountGross22;
-					note.CurrencyAmountVAT3 = currencyAmountVAT22;
-					order = false;
+					note.AmountGross3 = amountGross;
+					note.CurrencyAmountGross3 = currencyAmountGross;
+					note.CurrencyAmountVAT3 = currencyAmountVAT;
+					sorted = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT4) && note.PercentVAT3 > note.PercentVAT4) {
-					string string1 = note.CodeVAT3;
-					decimal decimal1 = note.PercentVAT3;
+					string code = note.CodeVAT3;
+					decimal percentVAT = note.PercentVAT3;
 					decimal percentSpecialVAT = note.PercentSpecialVAT3;
-					decimal decimal2 = note.AmountVAT3;
+					decimal amountVAT = note.AmountVAT3;
 					decimal specialAmount = note.AmountSpecialVAT3;
-					decimal decimal3 = note.AmountGross3;
-					decimal currencyAmountGross22 = note.CurrencyAmountGross3;
-					decimal currencyAmountVAT22 = note.CurrencyAmountVAT3;
+					decimal amountGross = note.AmountGross3;
+					decimal currencyAmountGross = note.CurrencyAmountGross3;
+					decimal currencyAmountVAT = note.CurrencyAmountVAT3;
 					note.CodeVAT3 = note.CodeVAT4;
 					note.PercentVAT3 = note.PercentVAT4;
 					note.PercentSpecialVAT3 = note.PercentSpecialVAT4;
@@ -1043,25 +1043,25 @@ namespace Welvitia.Core {
 					note.AmountGross3 = note.AmountGross4;
 					note.CurrencyAmountGross3 = note.CurrencyAmountGross4;
 					note.CurrencyAmountVAT3 = note.CurrencyAmountVAT4;
-					note.CodeVAT4 = string1;
-					note.PercentVAT4 = decimal1;
+					note.CodeVAT4 = code;
+					note.PercentVAT4 = percentVAT;
 					note.PercentSpecialVAT4 = percentSpecialVAT;
-					note.AmountVAT4 = decimal2;
+					note.AmountVAT4 = amountVAT;
 					note.AmountSpecialVAT4 = specialAmount;
-					note.AmountGross4 = decimal3;
-					note.CurrencyAmountGross4 = currencyAmountGross22;
-					note.CurrencyAmountVAT4 = currencyAmountVAT22;
-					order = false;
+					note.AmountGross4 = amountGross;
+					note.CurrencyAmountGross4 = currencyAmountGross;
+					note.CurrencyAmountVAT4 = currencyAmountVAT;
+					sorted = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT5) && note.PercentVAT4 > note.PercentVAT5) {
-					string string1 = note.CodeVAT4;
-					decimal decimal1 = note.PercentVAT4;
+					string code = note.CodeVAT4;
+					decimal percentVAT = note.PercentVAT4;
 					decimal percentSpecialVAT = note.PercentSpecialVAT4;
-					decimal decimal2 = note.AmountVAT4;
+					decimal amountVAT = note.AmountVAT4;
 					decimal specialAmount = note.AmountSpecialVAT4;
-					decimal decimal3 = note.AmountGross4;
-					decimal currencyAmountGross22 = note.CurrencyAmountGross4;
-					decimal currencyAmountVAT22 = note.CurrencyAmountVAT4;
+					decimal amountGross = note.AmountGross4;
+					decimal currencyAmountGross = note.CurrencyAmountGross4;
+					decimal currencyAmountVAT = note.CurrencyAmountVAT4;
 					note.CodeVAT4 = note.CodeVAT5;
 					note.PercentVAT4 = note.PercentVAT5;
 					note.PercentSpecialVAT4 = note.PercentSpecialVAT5;
@@ -1070,25 +1070,25 @@ namespace Welvitia.Core {
 					note.AmountGross4 = note.AmountGross5;
 					note.CurrencyAmountGross4 = note.CurrencyAmountGross5;
 					note.CurrencyAmountVAT4 = note.CurrencyAmountVAT5;
-					note.CodeVAT5 = string1;
-					note.PercentVAT5 = decimal1;
+					note.CodeVAT5 = code;
+					note.PercentVAT5 = percentVAT;
 					note.PercentSpecialVAT5 = percentSpecialVAT;
-					note.AmountVAT5 = decimal2;
+					note.AmountVAT5 = amountVAT;
 					note.AmountSpecialVAT5 = specialAmount;
-					note.AmountGross5 = decimal3;
-					note.CurrencyAmountGross5 = currencyAmountGross22;
-					note.CurrencyAmountVAT5 = currencyAmountVAT22;
-					order = false;
+					note.AmountGross5 = amountGross;
+					note.CurrencyAmountGross5 = currencyAmountGross;
+					note.CurrencyAmountVAT5 = currencyAmountVAT;
+					sorted = false;
 				}
 				if (!String.IsNullOrWhiteSpace(note.CodeVAT6) && note.PercentVAT5 > note.PercentVAT6) {
-					string string1 = note.CodeVAT5;
-					decimal decimal1 = note.PercentVAT5;
+					string code = note.CodeVAT5;
+					decimal percentVAT = note.PercentVAT5;
 					decimal percentSpecialVAT = note.PercentSpecialVAT5;
-					decimal decimal2 = note.AmountVAT5;
+					decimal amountVAT = note.AmountVAT5;
 					decimal specialAmount = note.AmountSpecialVAT5;
-					decimal decimal3 = note.AmountGross5;
-					decimal currencyAmountGross22 = note.CurrencyAmountGross5;
-					decimal currencyAmountVAT22 = note.CurrencyAmountVAT5;
+					decimal amountGross = note.AmountGross5;
+					decimal currencyAmountGross = note.CurrencyAmountGross5;
+					decimal currencyAmountVAT = note.CurrencyAmountVAT5;
 					note.CodeVAT5 = note.CodeVAT6;
 					note.PercentVAT5 = note.PercentVAT6;
 					note.PercentSpecialVAT5 = note.PercentSpecialVAT6;
@@ -1097,17 +1097,17 @@ namespace Welvitia.Core {
 					note.AmountGross5 = note.AmountGross6;
 					note.CurrencyAmountGross5 = note.CurrencyAmountGross6;
 					note.CurrencyAmountVAT5 = note.CurrencyAmountVAT6;
-					note.CodeVAT6 = string1;
-					note.PercentVAT6 = decimal1;
+					note.CodeVAT6 = code;
+					note.PercentVAT6 = percentVAT;
 					note.PercentSpecialVAT6 = percentSpecialVAT;
-					note.AmountVAT6 = decimal2;
+					note.AmountVAT6 = amountVAT;
 					note.AmountSpecialVAT6 = specialAmount;
-					note.AmountGross6 = decimal3;
-					note.CurrencyAmountGross6 = currencyAmountGross22;
-					note.CurrencyAmountVAT6 = currencyAmountVAT22;
-					order = false;
+					note.AmountGross6 = amountGross;
+					note.CurrencyAmountGross6 = currencyAmountGross;
+					note.CurrencyAmountVAT6 = currencyAmountVAT;
+					sorted = false;
 				}
-			} while (!order);
+			} while (!sorted);
 		}
 
 		/// <summary>
@@ -1661,24 +1661,24 @@ namespace Welvitia.Core {
 			// Si es un importe, cambiar $ o € por #
 			tempCascadeDiscount = tempCascadeDiscount.Replace("€", "#");
 			tempCascadeDiscount = tempCascadeDiscount.Replace("$", "#");
-			int faos = 0;
+			int slot = 0;
 			while (true) {
 				// Buscar el siguiente operador
 				var searchNext = CalculateCascadeDiscountFindNext(tempCascadeDiscount, "+,-");
 				if (searchNext == string.Empty) {
-					cascadeArray[faos] = tempCascadeDiscount;
+					cascadeArray[slot] = tempCascadeDiscount;
 					break;
 				}
 				// Guarda el descuento
-				cascadeArray[faos] = tempCascadeDiscount.Substring(0, tempCascadeDiscount.IndexOf(searchNext));
+				cascadeArray[slot] = tempCascadeDiscount.Substring(0, tempCascadeDiscount.IndexOf(searchNext));
 				// An operator at the start or two operators in a row leave an empty value, which
 				// becomes 0 so the value/operator alternation stays intact.
-				if (string.IsNullOrEmpty(cascadeArray[faos])) cascadeArray[faos] = "0";
-				faos += 1;
+				if (string.IsNullOrEmpty(cascadeArray[slot])) cascadeArray[slot] = "0";
+				slot += 1;
 				// Guarda el operador
 				tempCascadeDiscount = tempCascadeDiscount.Substring(tempCascadeDiscount.IndexOf(searchNext) + 1);
-				cascadeArray[faos] = searchNext;
-				faos += 1;
+				cascadeArray[slot] = searchNext;
+				slot += 1;
 			}
 
 			decimal result = Convert.ValueToDecimal(price);
@@ -1690,17 +1690,17 @@ namespace Welvitia.Core {
 			// Elements alternate value, operator, value, so odd slots hold operators and even
 			// slots hold values. A "-" operator adds to the result (a surcharge) and "+" subtracts
 			// (a further discount), the reverse of their arithmetic meaning.
-			int faos2 = 2;
+			int valueSlot = 2;
 			while (true) {
-				if (faos2 > faos) break;
-				if (cascadeArray[faos2 - 1] == "-") {
-					if (cascadeArray[faos2].IndexOf("#") == -1) result += result * (Convert.ValueToDecimal(cascadeArray[faos2]) / d100);
-					else result += Convert.ValueToDecimal(cascadeArray[faos2].Replace("#", ""));
+				if (valueSlot > slot) break;
+				if (cascadeArray[valueSlot - 1] == "-") {
+					if (cascadeArray[valueSlot].IndexOf("#") == -1) result += result * (Convert.ValueToDecimal(cascadeArray[valueSlot]) / d100);
+					else result += Convert.ValueToDecimal(cascadeArray[valueSlot].Replace("#", ""));
 				} else {
-					if (cascadeArray[faos2].IndexOf("#") == -1) result -= result * (Convert.ValueToDecimal(cascadeArray[faos2]) / d100);
-					else result -= Convert.ValueToDecimal(cascadeArray[faos2].Replace("#", ""));
+					if (cascadeArray[valueSlot].IndexOf("#") == -1) result -= result * (Convert.ValueToDecimal(cascadeArray[valueSlot]) / d100);
+					else result -= Convert.ValueToDecimal(cascadeArray[valueSlot].Replace("#", ""));
 				}
-				faos2 += 2;
+				valueSlot += 2;
 			}
 
 			// Converts the cascaded result back into one equivalent percentage of the starting
@@ -1718,15 +1718,15 @@ namespace Welvitia.Core {
 		private static string CalculateCascadeDiscountFindNext(string cascadeString, string searchString) {
 			string[] searchStringTemp = searchString.Split(System.Convert.ToChar(","));
 			int tempPos = 999;
-			int tempString = 999;
-			for (int faos = 0; faos <= searchStringTemp.Length - 1; faos++) {
-				if (cascadeString.IndexOf(searchStringTemp[faos]) != -1 && cascadeString.IndexOf(searchStringTemp[faos]) < tempPos) {
-					tempPos = cascadeString.IndexOf(searchStringTemp[faos]);
-					tempString = faos;
+			int firstToken = 999;
+			for (int i = 0; i <= searchStringTemp.Length - 1; i++) {
+				if (cascadeString.IndexOf(searchStringTemp[i]) != -1 && cascadeString.IndexOf(searchStringTemp[i]) < tempPos) {
+					tempPos = cascadeString.IndexOf(searchStringTemp[i]);
+					firstToken = i;
 				}
 			}
-			if (tempString == 999) return "";
-			return searchStringTemp[tempString];
+			if (firstToken == 999) return "";
+			return searchStringTemp[firstToken];
 		}
 
 		public static decimal CalculateNetAmountLine(NoteInternal nota, LineInternal linea) {
@@ -2025,9 +2025,9 @@ namespace Welvitia.Core {
 						if (oldLine.PercentDiscount != null && linesQuery.Count > 0) linesQuery = linesQuery.Where(x => x.PercentDiscount == oldLine.PercentDiscount).ToList();
 						if (oldLine.CascadeDiscount != null && linesQuery.Count > 0) linesQuery = linesQuery.Where(x => x.CascadeDiscount == oldLine.CascadeDiscount).ToList();
 						if (oldLine.Logistics?.Count > 0 && linesQuery.Count > 0) {
-							List<LineInternal> becauseWeCanUpdateY3999ToY3599ThenNo = new List<LineInternal>(linesQuery);
+							List<LineInternal> candidates = new List<LineInternal>(linesQuery);
 							linesQuery.Clear();
-							foreach (LineInternal line in becauseWeCanUpdateY3999ToY3599ThenNo) {
+							foreach (LineInternal line in candidates) {
 								// With logistics, a line only joins one with the same quantity
 								// sign, so returns and entries are not mixed, and only the first
 								// such match is kept.
