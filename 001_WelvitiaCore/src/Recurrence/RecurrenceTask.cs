@@ -270,12 +270,12 @@ namespace Welvitia.Core.Recurrence
             if (last.Date < start.Date) last = start.Date.Add(siTime);
             // Valido la recurrencia de hoy.
             // IMPORTANTE --> CONSIGNAS ESPECIFICADAS (SI TIENE INTERVALO -> NO DESPUES ----> SE EJECUTA EN LOS HORARIOS BASE)
-            bool validateRecurrenceTk = false;
+            bool recalculate = false;
             // SI ES INTERVALO Y NO DETERMINO HORA
             bool isInterval = (intervalTime.HasValue && intervalTime.Value.TotalMinutes > 0);
             if (!RecurrencePattern.ValidateDate(now))
             {
-                validateRecurrenceTk = true;
+                recalculate = true;
                 // SI NO VALIDA LA RECURRENCIA RECALCULO
             }
             else if (isInterval)
@@ -307,7 +307,7 @@ namespace Welvitia.Core.Recurrence
                 }
                 date = ilast.Date.Add(time);
                 // SI HAY INTERVALO Y ME PASE DEL MAXIMO || Si el intervalo se dispara el dia siguiente - RECALCULO
-                validateRecurrenceTk = (((date < now) || (time > eTime) || (!RecurrencePattern.ValidateDate(date.Value))));
+                recalculate = (((date < now) || (time > eTime) || (!RecurrencePattern.ValidateDate(date.Value))));
             }
             else if ((now < last) && RecurrencePattern.ValidateDate(last))
             {
@@ -316,14 +316,14 @@ namespace Welvitia.Core.Recurrence
             // SI LA ULTIMA FECHA DE EJECUCIÓN ES IGUAL A LA ACTUAL Y --> EJ: 05/06/2017 - 05/06/2017
             else if (lastExecution == now)
             {
-                validateRecurrenceTk = true;
+                recalculate = true;
             }
             else
             {
                 date = now.Date.Add(siTime);
-                validateRecurrenceTk = (date < now);
+                recalculate = (date < now);
             }
-            if (validateRecurrenceTk)
+            if (recalculate)
             {
                 date = RecurrencePattern.GetNextDate(last, now);
                 date = date.Value.Date.Add(siTime);
