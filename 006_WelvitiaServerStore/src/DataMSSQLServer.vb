@@ -183,7 +183,7 @@ Public Class DataMSSQLServer
         Return oCommand.ExecuteScalar()
     End Function
     Public Function BackupDatabase(ByVal database As String, ByVal backupFile As String, ByVal idServer As String, ByVal licencyServer As String, ByVal pathCertificates As String) As String Implements IDataStore.BackupDatabase
-        Dim previewDatabase As String = _dataBase
+        Dim previousDatabase As String = _dataBase
         Dim sql As String = String.Empty
 
         Try
@@ -210,7 +210,7 @@ Public Class DataMSSQLServer
             Me.RegisterException(ex, "BackupDatabase", sql)
             Throw
         Finally
-            _dataBase = previewDatabase
+            _dataBase = previousDatabase
         End Try
     End Function
     Public Sub RestoreDatabase(ByVal database As String, ByVal pathDatabase As String, ByVal backupFile As String, ByVal licencyServer As String) Implements IDataStore.RestoreDatabase

@@ -208,8 +208,8 @@ namespace Welvitia.Core.Configuration
             }
 
             // Comprobamos la expresion regular del pais seleccionado
-            Match telMatch = Regex.Match(vatNumber, regExpCountry.ToString(), RegexOptions.IgnoreCase | RegexOptions.IgnorePatternWhitespace);
-            return telMatch.Success;
+            Match countryMatch = Regex.Match(vatNumber, regExpCountry.ToString(), RegexOptions.IgnoreCase | RegexOptions.IgnorePatternWhitespace);
+            return countryMatch.Success;
         }
 
 

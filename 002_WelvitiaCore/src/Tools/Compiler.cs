@@ -273,8 +273,8 @@ namespace Welvitia.Core.Tools
             // target.
             if (assemblyCurrent == null | string.IsNullOrWhiteSpace(assemblyName)) return null;
 
-            Type helloType = assemblyCurrent.GetType(assemblyName);
-            return helloType.GetMethod(methodName).Invoke(null, parameters);
+            Type type = assemblyCurrent.GetType(assemblyName);
+            return type.GetMethod(methodName).Invoke(null, parameters);
         }
 
 
