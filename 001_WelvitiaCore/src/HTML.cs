@@ -190,7 +190,7 @@ namespace Welvitia.Core
         {
             // The parameters travel as JSON, percent-escaped so they fit in the href after the
             // welvitia: scheme; the receiver must unescape and deserialize them in that order.
-            return Tag("a", $"href=\"{"welvitia:"}{Uri.EscapeDataString(Serialization.JsonSerializeObject(parameters))}\"", text);
+            return Tag("a", $"href=\"{Formats.WELVITIA_PROTOCOL}{Uri.EscapeDataString(Serialization.JsonSerializeObject(parameters))}\"", text);
         }
 
         #endregion Hyperlink
