@@ -29,7 +29,7 @@ namespace Welvitia.Core
         public static decimal CalculatePhaseDuration(decimal quantityToManufacture, ManufacturingOrderPhase phase)
         {
             var cycles = CalculatePhaseCycles(quantityToManufacture, phase);
-            var duration = (decimal)0;
+            decimal duration = 0;
 
             if (!phase.WithoutPreparation)
             {

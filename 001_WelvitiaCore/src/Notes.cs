@@ -373,7 +373,7 @@ namespace Welvitia.Core
 		/// </summary>
 		public static short CheckCurrencyDecimals(object decimals)
 		{
-			return CheckCurrencyDecimals(decimals.ValueIsNumeric() ? ((object)decimals).ValueToInt16() : (short)2);
+			return CheckCurrencyDecimals(decimals.ValueIsNumeric() ? decimals.ValueToInt16() : (short)2);
 		}
 
 		/// <summary>
@@ -392,7 +392,7 @@ namespace Welvitia.Core
 		/// </summary>
 		public static short CheckTotalCurrencyDecimals(object decimals)
 		{
-			return CheckTotalCurrencyDecimals(decimals.ValueIsNumeric() ? ((object)decimals).ValueToInt16() : (short)2);
+			return CheckTotalCurrencyDecimals(decimals.ValueIsNumeric() ? decimals.ValueToInt16() : (short)2);
 		}
 
 		/// <summary>

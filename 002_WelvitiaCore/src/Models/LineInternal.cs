@@ -49,7 +49,7 @@ namespace Welvitia.Core.Models
             set
             {
                 if(value >= 100)
-                    value = Core.Convert.ValueToDecimal((object)99.99999); //no puede ser 100, lo trata como null
+                    value = Core.Convert.ValueToDecimal(99.99999); //no puede ser 100, lo trata como null
                 
                 SetProperty(ref percentMarginProfit, value, "PercentMarginProfit");
             }

@@ -8,7 +8,7 @@ namespace Welvitia.Core.Tools
     /// </summary>
     public static class CRC8
     {
-        private const byte POLY = (byte) 0x07;
+        private const byte POLY = 0x07;
         private static ushort[] table;
 
         static CRC8()
@@ -22,7 +22,7 @@ namespace Welvitia.Core.Tools
                 // was set before the shift.
                 for (int ii = 0; ii < 8; ii++)
                     if ((current & 0x80) != 0)
-                        current = (int) ((current << 1) ^ POLY);
+                        current = (current << 1) ^ POLY;
                     else
                         current <<= 1;
 
