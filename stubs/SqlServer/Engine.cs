@@ -194,35 +194,35 @@ sealed class Session : ITranslationContext, IDisposable
     Result Statement(List<Tok> st, Dictionary<string, object> p)
     {
         var w = TSql.Words(st);
-        string k0 = w[0].Text.ToUpperInvariant(), k1 = w.Count > 1 ? w[1].Text.ToUpperInvariant() : "";
+        string verb = w[0].Text.ToUpperInvariant(), target = w.Count > 1 ? w[1].Text.ToUpperInvariant() : "";
         string text = TSql.Render(st);
-        if (FmtOnly && k0 is not ("SET" or "SELECT")) return null;   // SET FMTONLY ON: metadata only, no effects
-        switch (k0)
+        if (FmtOnly && verb is not ("SET" or "SELECT")) return null;   // SET FMTONLY ON: metadata only, no effects
+        switch (verb)
         {
             case "USE": Use(w[1].Text); return null;
-            case "BEGIN" when k1 is "TRAN" or "TRANSACTION" or "": Begin(); return null;
+            case "BEGIN" when target is "TRAN" or "TRANSACTION" or "": Begin(); return null;
             case "COMMIT": Commit(); return null;
             case "ROLLBACK": Rollback(); return null;
             case "SET": Set(w); return null;
             case "EXEC" or "EXECUTE": Exec(w, p); return null;
             case "BACKUP": Backup(text); return null;
-            case "RESTORE" when k1 == "FILELISTONLY": return FileList(text);
+            case "RESTORE" when target == "FILELISTONLY": return FileList(text);
             case "RESTORE": Restore(text); return null;
             case "DBCC": Dbcc(w); return null;
-            case "CREATE" when k1 == "DATABASE": CreateDatabase(w, text); return null;
-            case "CREATE" when k1 == "TABLE": st = TSql.CreateTable(st); break;
+            case "CREATE" when target == "DATABASE": CreateDatabase(w, text); return null;
+            case "CREATE" when target == "TABLE": st = TSql.CreateTable(st); break;
             case "CREATE": st = st.Where(x => !x.Is("CLUSTERED") && !x.Is("NONCLUSTERED")).ToList(); break;
-            case "ALTER" when k1 == "TABLE": if (AlterTable(w)) return null; st = AlterTableForm(w); break;
-            case "DROP" when k1 == "INDEX" && w.Count > 4 && w[3].Is("ON"): st = TSql.Tokenize("DROP INDEX " + w[2].Sql); break;
-            case "INSERT" when k1 != "INTO": st = TSql.Tokenize("INSERT INTO " + TSql.Render(st.Skip(1))); break;
-            case "DELETE" when k1 != "FROM": st = DeleteFrom(w); break;
+            case "ALTER" when target == "TABLE": if (AlterTable(w)) return null; st = AlterTableForm(w); break;
+            case "DROP" when target == "INDEX" && w.Count > 4 && w[3].Is("ON"): st = TSql.Tokenize("DROP INDEX " + w[2].Sql); break;
+            case "INSERT" when target != "INTO": st = TSql.Tokenize("INSERT INTO " + TSql.Render(st.Skip(1))); break;
+            case "DELETE" when target != "FROM": st = DeleteFrom(w); break;
             case "UPDATE": st = UpdateFrom(w) ?? st; break;
             case "SELECT":
                 int into = TopLevel(w, "INTO");
                 if (into > 0) return FmtOnly ? null : SelectInto(w, into, p);
                 break;
         }
-        return Run(st, p, k0);
+        return Run(st, p, verb);
     }
 
     static int TopLevel(List<Tok> w, string word)
@@ -361,8 +361,8 @@ sealed class Session : ITranslationContext, IDisposable
     {
         string proc = w[1].Text;
         var rest = w.Skip(2).ToList();   // values: literals, or parameters that are not a "@name =" label
-        var args = rest.Where((x, i) => x.Kind == K.Str || x.Kind == K.Param && !(i + 1 < rest.Count && rest[i + 1].Is("=")))
-            .Select(x => x.Kind == K.Str ? x.Text : p[x.Text] as string).ToList();
+        var args = rest.Where((x, i) => x.Kind == TokenKind.Str || x.Kind == TokenKind.Param && !(i + 1 < rest.Count && rest[i + 1].Is("=")))
+            .Select(x => x.Kind == TokenKind.Str ? x.Text : p[x.Text] as string).ToList();
         switch (proc.ToLowerInvariant())
         {
             case "sp_attach_db":
@@ -574,14 +574,14 @@ sealed class Session : ITranslationContext, IDisposable
         for (int k = on + 1; k < w.Count && end == w.Count; k++)
         {
             if (w[k].Is("(")) depth++; else if (w[k].Is(")")) depth--;
-            else if (depth == 0 && w[k].Kind == K.Word && w[k].Text.ToUpperInvariant() is "JOIN" or "INNER" or "LEFT" or "RIGHT" or "CROSS" or "FULL" or "WHERE") end = k;
+            else if (depth == 0 && w[k].Kind == TokenKind.Word && w[k].Text.ToUpperInvariant() is "JOIN" or "INNER" or "LEFT" or "RIGHT" or "CROSS" or "FULL" or "WHERE") end = k;
         }
         var result = w.Take(from + 1).Concat(w.GetRange(j + 1, on - j - 1)).Concat(w.GetRange(end, w.Count - end)).ToList();
-        var cond = new List<Tok> { new(K.Sym, "(") }.Concat(w.GetRange(on + 1, end - on - 1)).Append(new Tok(K.Sym, ")")).ToList();
+        var cond = new List<Tok> { new(TokenKind.Sym, "(") }.Concat(w.GetRange(on + 1, end - on - 1)).Append(new Tok(TokenKind.Sym, ")")).ToList();
         int where = TopLevel(result, "WHERE");
-        if (where < 0) return TSql.Spaced(result.Append(new Tok(K.Word, "WHERE")).Concat(cond).ToList());
-        var filter = result.Skip(where + 1).Prepend(new Tok(K.Sym, "(")).Append(new Tok(K.Sym, ")"));
-        return TSql.Spaced(result.Take(where + 1).Concat(cond).Append(new Tok(K.Word, "AND")).Concat(filter).ToList());
+        if (where < 0) return TSql.Spaced(result.Append(new Tok(TokenKind.Word, "WHERE")).Concat(cond).ToList());
+        var filter = result.Skip(where + 1).Prepend(new Tok(TokenKind.Sym, "(")).Append(new Tok(TokenKind.Sym, ")"));
+        return TSql.Spaced(result.Take(where + 1).Concat(cond).Append(new Tok(TokenKind.Word, "AND")).Concat(filter).ToList());
     }
 
     /// <summary>SELECT ... INTO target FROM ...: a new table with the source's column types, then its rows.</summary>
@@ -607,7 +607,7 @@ sealed class Session : ITranslationContext, IDisposable
                     ?? throw new SqlError(208, $"Invalid object name '{TSql.Render(src)}'.");
                 var toks = TSql.Tokenize(create);
                 int open = toks.FindIndex(x => x.Is("("));
-                var cols = TSql.Items(toks, open + 1, TSql.Close(toks, open)).Where(it => it.Count > 0 && !(it[0].Kind == K.Word && it[0].Text.ToUpperInvariant() is "CONSTRAINT" or "PRIMARY" or "UNIQUE" or "FOREIGN" or "CHECK"))
+                var cols = TSql.Items(toks, open + 1, TSql.Close(toks, open)).Where(it => it.Count > 0 && !(it[0].Kind == TokenKind.Word && it[0].Text.ToUpperInvariant() is "CONSTRAINT" or "PRIMARY" or "UNIQUE" or "FOREIGN" or "CHECK"))
                     .Select(it => { var (n, ty, rest) = TSql.Column(TSql.Words(it)); bool auto = rest.Any(x => x.Is("AUTOINCREMENT")); return $"{n.Sql} {TSql.Render(ty)}{(auto ? " PRIMARY KEY AUTOINCREMENT" : "")}"; });
                 Catalog.Exec(conn, $"CREATE TABLE {targetSql} ({string.Join(", ", cols)})");
             }

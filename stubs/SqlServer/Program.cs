@@ -52,7 +52,7 @@ static class Program
 }
 
 /// <summary>Response buffer: little-endian values, TDS strings and tokens.</summary>
-sealed class W
+sealed class TdsWriter
 {
     public readonly MemoryStream M = new();
     public void B(int b) => M.WriteByte((byte)b);
@@ -63,7 +63,7 @@ sealed class W
     public void Str(string s) => Bytes(Encoding.Unicode.GetBytes(s));
     public void BVar(string s) { s ??= ""; B(s.Length); Str(s); }
     public void USVar(string s) { s ??= ""; U16(s.Length); Str(s); }
-    public void Token(int token, Action<W> body) { var t = new W(); body(t); B(token); U16((int)t.M.Length); t.M.WriteTo(M); }
+    public void Token(int token, Action<TdsWriter> body) { var t = new TdsWriter(); body(t); B(token); U16((int)t.M.Length); t.M.WriteTo(M); }
     public void Done(int token, int status, int cmd, long count) { B(token); U16(status); U16(cmd); I64(count); }
     public void Message(int token, int number, byte cls, string text, string server) =>
         Token(token, t => { t.I32(number); t.B(1); t.B(cls); t.USVar(text); t.BVar(server); t.BVar(""); t.I32(1); });
@@ -99,7 +99,7 @@ sealed class Tds
                     case 0x01: Respond(Encoding.Unicode.GetString(data, Headers(data), data.Length - Headers(data)), null, false, (status & 0x18) != 0); break;
                     case 0x03: Rpc(data, (status & 0x18) != 0); break;
                     case 0x0E: Transaction(data); break;
-                    case 0x06: { var w = new W(); w.Done(0xFD, 0x20, 0, 0); Send(w); break; }
+                    case 0x06: { var w = new TdsWriter(); w.Done(0xFD, 0x20, 0, 0); Send(w); break; }
                     default: return;
                 }
             }
@@ -136,7 +136,7 @@ sealed class Tds
         return true;
     }
 
-    void Send(W w, byte type = 0x04)
+    void Send(TdsWriter w, byte type = 0x04)
     {
         var data = w.M.ToArray(); int max = packetSize - 8, pos = 0;
         do
@@ -156,7 +156,7 @@ sealed class Tds
     {
         // VERSION 16.0.2000, ENCRYPTION not supported (the client asks for none), INSTOPT matched, THREADID, MARS off.
         var options = new (byte token, byte[] value)[] { (0, new byte[] { 16, 0, 0x07, 0xD0, 0, 0 }), (1, new byte[] { 2 }), (2, new byte[] { 0 }), (3, Array.Empty<byte>()), (4, new byte[] { 0 }) };
-        var w = new W(); int offset = options.Length * 5 + 1;
+        var w = new TdsWriter(); int offset = options.Length * 5 + 1;
         foreach (var (token, value) in options) { w.B(token); w.B(offset >> 8); w.B(offset); w.B(value.Length >> 8); w.B(value.Length); offset += value.Length; }
         w.B(0xFF);
         foreach (var (_, value) in options) w.Bytes(value);
@@ -173,7 +173,7 @@ sealed class Tds
         for (int i = 0; i < pw.Length; i++) { byte b = (byte)(d[off + i] ^ 0xA5); pw[i] = (byte)((b << 4) | (b >> 4)); }
         string password = Encoding.Unicode.GetString(pw);
         int size = BitConverter.ToInt32(d, 8);
-        var w = new W();
+        var w = new TdsWriter();
         if (integrated || user != settings.User || password != settings.Password)
         {
             w.Message(0xAA, 18456, 14, $"Login failed for user '{(integrated ? "" : user)}'.", ServerName);
@@ -202,7 +202,7 @@ sealed class Tds
         return true;
     }
 
-    void Changes(W w)
+    void Changes(TdsWriter w)
     {
         foreach (var (type, n, o) in session.Changes) w.Env(type, n, o);
         session.Changes.Clear();
@@ -210,7 +210,7 @@ sealed class Tds
 
     void Respond(string sql, Dictionary<string, object> parameters, bool rpc, bool reset)
     {
-        var w = new W();
+        var w = new TdsWriter();
         if (reset) w.Env(18, null, null);
         int done = rpc ? 0xFF : 0xFD;
         try
@@ -236,13 +236,13 @@ sealed class Tds
         Send(w);
     }
 
-    static void End(W w, bool rpc, int status)
+    static void End(TdsWriter w, bool rpc, int status)
     {
         if (rpc) { w.B(0x79); w.I32(status == 0 ? 0 : -6); w.Done(0xFE, status, 0, 0); }
         else w.Done(0xFD, status, 0, 0);
     }
 
-    void Rows(W w, Result r)
+    void Rows(TdsWriter w, Result r)
     {
         w.B(0x81); w.U16(r.Columns.Count);
         foreach (var c in r.Columns)
@@ -284,7 +284,7 @@ sealed class Tds
     /// <summary>NOT NULL int, bit, float and datetime columns go as SQL Server sends them: fixed-length types, values without a length byte.</summary>
     static bool Fixed(Column c) => !c.Nullable && c.Type.Kind is TdsKind.Int or TdsKind.Bit or TdsKind.Float or TdsKind.DateTime;
 
-    static void TypeInfo(W w, SqlType t)
+    static void TypeInfo(TdsWriter w, SqlType t)
     {
         switch (t.Kind)
         {
@@ -303,9 +303,9 @@ sealed class Tds
         }
     }
 
-    static void Ticks(W w, long ticks, int bytes) { for (int i = 0; i < bytes; i++) w.B((int)(ticks >> (8 * i))); }
+    static void Ticks(TdsWriter w, long ticks, int bytes) { for (int i = 0; i < bytes; i++) w.B((int)(ticks >> (8 * i))); }
 
-    static void Value(W w, SqlType t, object v)
+    static void Value(TdsWriter w, SqlType t, object v)
     {
         bool isNull = v is DBNull || v == null;
         if (t.Kind is TdsKind.NVarChar or TdsKind.VarBinary)
@@ -378,11 +378,11 @@ sealed class Tds
         }
         catch (NotSupportedException e)
         {
-            var w = new W(); w.Message(0xAA, 8016, 16, e.Message, ServerName); End(w, true, 0x02); Send(w); return;
+            var w = new TdsWriter(); w.Message(0xAA, 8016, 16, e.Message, ServerName); End(w, true, 0x02); Send(w); return;
         }
         if (!proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase))
         {
-            var w = new W(); w.Message(0xAA, 2812, 16, $"Could not find stored procedure '{proc}'.", ServerName); End(w, true, 0x02); Send(w); return;
+            var w = new TdsWriter(); w.Message(0xAA, 2812, 16, $"Could not find stored procedure '{proc}'.", ServerName); End(w, true, 0x02); Send(w); return;
         }
         var parameters = values.Skip(2).ToDictionary(p => p.name.StartsWith('@') ? p.name : "@" + p.name, p => p.value, StringComparer.OrdinalIgnoreCase);
         Respond(values[0].value as string ?? "", parameters, true, reset);
@@ -471,7 +471,7 @@ sealed class Tds
     {
         int pos = Headers(d);
         int request = BitConverter.ToUInt16(d, pos);
-        var w = new W();
+        var w = new TdsWriter();
         try
         {
             int flagsAt = pos + 2 + 1 + d[pos + 2] * 2;   // after the transaction name (B_VARCHAR)

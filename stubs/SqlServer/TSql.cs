@@ -3,17 +3,17 @@ using System.Text;
 
 namespace SqlServerStandIn;
 
-enum K { Space, Word, Quoted, Str, Num, Param, Sym }
+enum TokenKind { Space, Word, Quoted, Str, Num, Param, Sym }
 
-sealed record Tok(K Kind, string Text)
+sealed record Tok(TokenKind Kind, string Text)
 {
-    public bool Is(string word) => (Kind == K.Word || Kind == K.Sym) && Text.Equals(word, StringComparison.OrdinalIgnoreCase);
-    public bool IsName => Kind == K.Word || Kind == K.Quoted;
+    public bool Is(string word) => (Kind == TokenKind.Word || Kind == TokenKind.Sym) && Text.Equals(word, StringComparison.OrdinalIgnoreCase);
+    public bool IsName => Kind == TokenKind.Word || Kind == TokenKind.Quoted;
     public string Sql => Kind switch
     {
-        K.Str => "'" + Text.Replace("'", "''") + "'",
-        K.Quoted => "\"" + Text.Replace("\"", "\"\"") + "\"",
-        K.Space => " ",
+        TokenKind.Str => "'" + Text.Replace("'", "''") + "'",
+        TokenKind.Quoted => "\"" + Text.Replace("\"", "\"\"") + "\"",
+        TokenKind.Space => " ",
         _ => Text
     };
 }
@@ -38,39 +38,39 @@ static class TSql
         {
             char c = sql[i];
             int s = i;
-            if (char.IsWhiteSpace(c)) { while (i < n && char.IsWhiteSpace(sql[i])) i++; list.Add(new Tok(K.Space, " ")); }
-            else if (c == '-' && i + 1 < n && sql[i + 1] == '-') { while (i < n && sql[i] != '\n') i++; list.Add(new Tok(K.Space, " ")); }
-            else if (c == '/' && i + 1 < n && sql[i + 1] == '*') { int e = sql.IndexOf("*/", i + 2, StringComparison.Ordinal); i = e < 0 ? n : e + 2; list.Add(new Tok(K.Space, " ")); }
+            if (char.IsWhiteSpace(c)) { while (i < n && char.IsWhiteSpace(sql[i])) i++; list.Add(new Tok(TokenKind.Space, " ")); }
+            else if (c == '-' && i + 1 < n && sql[i + 1] == '-') { while (i < n && sql[i] != '\n') i++; list.Add(new Tok(TokenKind.Space, " ")); }
+            else if (c == '/' && i + 1 < n && sql[i + 1] == '*') { int e = sql.IndexOf("*/", i + 2, StringComparison.Ordinal); i = e < 0 ? n : e + 2; list.Add(new Tok(TokenKind.Space, " ")); }
             else if (c == '\'' || ((c == 'N' || c == 'n') && i + 1 < n && sql[i + 1] == '\''))
             {
                 if (c != '\'') i++;
                 var b = new StringBuilder(); i++;
                 while (i < n) { if (sql[i] == '\'') { if (i + 1 < n && sql[i + 1] == '\'') { b.Append('\''); i += 2; continue; } i++; break; } b.Append(sql[i++]); }
-                list.Add(new Tok(K.Str, b.ToString()));
+                list.Add(new Tok(TokenKind.Str, b.ToString()));
             }
             else if (c == '[' || c == '"')
             {
                 char close = c == '[' ? ']' : '"'; var b = new StringBuilder(); i++;
                 while (i < n) { if (sql[i] == close) { if (i + 1 < n && sql[i + 1] == close) { b.Append(close); i += 2; continue; } i++; break; } b.Append(sql[i++]); }
-                list.Add(new Tok(K.Quoted, b.ToString()));
+                list.Add(new Tok(TokenKind.Quoted, b.ToString()));
             }
             else if (char.IsDigit(c) || (c == '.' && i + 1 < n && char.IsDigit(sql[i + 1])))
             {
                 while (i < n && (char.IsDigit(sql[i]) || sql[i] == '.')) i++;
                 if (i < n && (sql[i] == 'e' || sql[i] == 'E') && i + 1 < n && (char.IsDigit(sql[i + 1]) || sql[i + 1] == '-' || sql[i + 1] == '+')) { i += 2; while (i < n && char.IsDigit(sql[i])) i++; }
-                list.Add(new Tok(K.Num, sql[s..i]));
+                list.Add(new Tok(TokenKind.Num, sql[s..i]));
             }
-            else if (c == '@') { i++; while (i < n && (char.IsLetterOrDigit(sql[i]) || sql[i] == '_' || sql[i] == '@' || sql[i] == '#' || sql[i] == '$')) i++; list.Add(new Tok(K.Param, sql[s..i])); }
+            else if (c == '@') { i++; while (i < n && (char.IsLetterOrDigit(sql[i]) || sql[i] == '_' || sql[i] == '@' || sql[i] == '#' || sql[i] == '$')) i++; list.Add(new Tok(TokenKind.Param, sql[s..i])); }
             else if (char.IsLetter(c) || c == '_' || c == '#')
             {
                 while (i < n && (char.IsLetterOrDigit(sql[i]) || sql[i] == '_' || sql[i] == '#' || sql[i] == '$')) i++;
-                list.Add(new Tok(K.Word, sql[s..i]));
+                list.Add(new Tok(TokenKind.Word, sql[s..i]));
             }
             else
             {
                 string two = i + 1 < n ? sql.Substring(i, 2) : "";
-                if (two is "<>" or "<=" or ">=" or "!=" or "||") { list.Add(new Tok(K.Sym, two)); i += 2; }
-                else { list.Add(new Tok(K.Sym, c.ToString())); i++; }
+                if (two is "<>" or "<=" or ">=" or "!=" or "||") { list.Add(new Tok(TokenKind.Sym, two)); i += 2; }
+                else { list.Add(new Tok(TokenKind.Sym, c.ToString())); i++; }
             }
         }
         return list;
@@ -86,26 +86,26 @@ static class TSql
             bool setOption = t.Is("SET") && Next(toks, i) is int j && j >= 0 && (toks[j].Is("FMTONLY") || toks[j].Is("NO_BROWSETABLE"));
             if (t.Is(";") || setOption)
             {
-                if (cur.Any(x => x.Kind != K.Space)) result.Add(cur);
+                if (cur.Any(x => x.Kind != TokenKind.Space)) result.Add(cur);
                 cur = new List<Tok>();
                 if (t.Is(";")) continue;
             }
             cur.Add(t);
         }
-        if (cur.Any(x => x.Kind != K.Space)) result.Add(cur);
+        if (cur.Any(x => x.Kind != TokenKind.Space)) result.Add(cur);
         return result.Select(Trim).ToList();
     }
 
     public static List<Tok> Trim(List<Tok> t)
     {
         int a = 0, b = t.Count;
-        while (a < b && t[a].Kind == K.Space) a++;
-        while (b > a && t[b - 1].Kind == K.Space) b--;
+        while (a < b && t[a].Kind == TokenKind.Space) a++;
+        while (b > a && t[b - 1].Kind == TokenKind.Space) b--;
         return t.GetRange(a, b - a);
     }
 
-    public static int Next(List<Tok> t, int i) { for (i++; i < t.Count; i++) if (t[i].Kind != K.Space) return i; return -1; }
-    public static List<Tok> Words(List<Tok> t) => t.Where(x => x.Kind != K.Space).ToList();
+    public static int Next(List<Tok> t, int i) { for (i++; i < t.Count; i++) if (t[i].Kind != TokenKind.Space) return i; return -1; }
+    public static List<Tok> Words(List<Tok> t) => t.Where(x => x.Kind != TokenKind.Space).ToList();
     public static string Render(IEnumerable<Tok> t) => string.Concat(t.Select(x => x.Sql));
 
     /// <summary>Index of the ')' that closes the '(' at open.</summary>
@@ -156,19 +156,19 @@ static class TSql
             foreach (var l in limits.Where(l => l.at == i)) sb.Append(" LIMIT ").Append(l.n).Append(' ');
             var tok = t[i];
             int nx = Next(t, i); bool call = nx >= 0 && nx < end && t[nx].Is("(");
-            if (tok.Kind == K.Param && tok.Text.StartsWith("@@"))
+            if (tok.Kind == TokenKind.Param && tok.Text.StartsWith("@@"))
             {
                 sb.Append(tok.Text.ToUpperInvariant() switch
                 {
                     "@@SPID" => ctx.Spid.ToString(),
-                    "@@VERSION" => new Tok(K.Str, ctx.Version).Sql,
+                    "@@VERSION" => new Tok(TokenKind.Str, ctx.Version).Sql,
                     "@@IDENTITY" => ctx.LastIdentity?.ToString() ?? "NULL",
                     "@@ROWCOUNT" => "changes()",
                     "@@TRANCOUNT" => ctx.TranCount.ToString(),
                     _ => tok.Text
                 });
             }
-            else if (tok.Kind == K.Word && call && Function(t, i, nx, end, ctx, sb, tr) is int after && after > 0) i = after;
+            else if (tok.Kind == TokenKind.Word && call && Function(t, i, nx, end, ctx, sb, tr) is int after && after > 0) i = after;
             else if (tok.Is("SELECT"))
             {
                 sb.Append(tok.Text);
@@ -203,15 +203,15 @@ static class TSql
         while (j + 1 < end && t[j + 1].Is("."))
         {
             if (j + 2 < end && t[j + 2].IsName) { parts.Add(t[j + 2]); j += 2; }
-            else if (j + 2 < end && t[j + 2].Is(".")) { parts.Add(new Tok(K.Word, "")); j += 1; }
+            else if (j + 2 < end && t[j + 2].Is(".")) { parts.Add(new Tok(TokenKind.Word, "")); j += 1; }
             else break;
         }
         string P(int k) => parts[k].Text;
         if (parts.Count >= 3 && P(0).Equals("master", StringComparison.OrdinalIgnoreCase) && P(1).Equals("sys", StringComparison.OrdinalIgnoreCase)) parts.RemoveAt(0);
         if (parts.Count >= 2 && (P(0).Equals("sys", StringComparison.OrdinalIgnoreCase) || P(0).Equals("INFORMATION_SCHEMA", StringComparison.OrdinalIgnoreCase)))
-        { parts[0] = new Tok(K.Word, P(0) + "_" + P(1)); parts.RemoveAt(1); }
+        { parts[0] = new Tok(TokenKind.Word, P(0) + "_" + P(1)); parts.RemoveAt(1); }
         else if (parts.Count >= 3 && (P(1).Equals("dbo", StringComparison.OrdinalIgnoreCase) || P(1) == ""))
-        { parts[0] = new Tok(K.Quoted, ctx.SchemaFor(P(0))); parts.RemoveAt(1); }
+        { parts[0] = new Tok(TokenKind.Quoted, ctx.SchemaFor(P(0))); parts.RemoveAt(1); }
         else if (parts.Count >= 2 && P(0).Equals("dbo", StringComparison.OrdinalIgnoreCase)) parts.RemoveAt(0);
         sb.Append(string.Join(".", parts.Select(p => p.Sql)));
         return j;
@@ -281,7 +281,7 @@ static class TSql
         return (w[0], type, w.GetRange(k, w.Count - k));
     }
 
-    public static string TypeSql(List<Tok> type) => Render(type.Select(x => x.Is("max") ? new Tok(K.Num, "-1") : x)).Replace(" ", "");
+    public static string TypeSql(List<Tok> type) => Render(type.Select(x => x.Is("max") ? new Tok(TokenKind.Num, "-1") : x)).Replace(" ", "");
 
     /// <summary>CREATE TABLE t (...) in T-SQL -> SQLite: IDENTITY as INTEGER PRIMARY KEY AUTOINCREMENT, (max), CLUSTERED, ON [PRIMARY], case-insensitive text.</summary>
     public static List<Tok> CreateTable(List<Tok> toks)
@@ -290,7 +290,7 @@ static class TSql
         if (open < 0) return toks;
         int close = Close(toks, open);
         var items = Items(toks, open + 1, close);
-        var cols = items.Where(it => it.Count > 0 && !(it[0].Kind == K.Word && it[0].Text.ToUpperInvariant() is "CONSTRAINT" or "PRIMARY" or "UNIQUE" or "FOREIGN" or "CHECK")).ToList();
+        var cols = items.Where(it => it.Count > 0 && !(it[0].Kind == TokenKind.Word && it[0].Text.ToUpperInvariant() is "CONSTRAINT" or "PRIMARY" or "UNIQUE" or "FOREIGN" or "CHECK")).ToList();
         var identity = cols.FirstOrDefault(c => Words(c).Any(x => x.Is("IDENTITY")));
         string identityName = identity == null ? null : Column(identity).name.Text;
         bool inlinePk = identity != null && Words(identity).Any(x => x.Is("PRIMARY"));
@@ -352,10 +352,10 @@ static class TSql
         for (int k = 0; k < w.Count; k++)
         {
             r.Add(w[k]);
-            if (w[k].Is("DEFAULT") && k + 2 < w.Count && w[k + 1].Kind == K.Word && w[k + 2].Is("("))
+            if (w[k].Is("DEFAULT") && k + 2 < w.Count && w[k + 1].Kind == TokenKind.Word && w[k + 2].Is("("))
             {
                 int c = Close(w, k + 2);
-                r.Add(new Tok(K.Sym, "(")); r.AddRange(w.GetRange(k + 1, c - k)); r.Add(new Tok(K.Sym, ")"));
+                r.Add(new Tok(TokenKind.Sym, "(")); r.AddRange(w.GetRange(k + 1, c - k)); r.Add(new Tok(TokenKind.Sym, ")"));
                 k = c;
             }
         }
@@ -365,7 +365,7 @@ static class TSql
     public static List<Tok> Spaced(List<Tok> w)
     {
         var r = new List<Tok>();
-        foreach (var x in w) { if (r.Count > 0 && r[^1].Kind != K.Sym && x.Kind != K.Sym) r.Add(new Tok(K.Space, " ")); r.Add(x); }
+        foreach (var x in w) { if (r.Count > 0 && r[^1].Kind != TokenKind.Sym && x.Kind != TokenKind.Sym) r.Add(new Tok(TokenKind.Space, " ")); r.Add(x); }
         return r;
     }
 
@@ -376,7 +376,7 @@ static class TSql
         int open = toks.FindIndex(x => x.Is("("));
         var items = Items(toks, open + 1, Close(toks, open));
         var specWords = Words(newSpec);
-        var (_, newType, newRest) = Column(new List<Tok> { new Tok(K.Word, column) }.Concat(specWords).ToList());
+        var (_, newType, newRest) = Column(new List<Tok> { new Tok(TokenKind.Word, column) }.Concat(specWords).ToList());
         bool found = false;
         var outItems = items.Select(it =>
         {
@@ -411,7 +411,7 @@ static class TSql
         {
             var w = Words(it);
             if (w.Count == 0) continue;
-            bool table = w[0].Kind == K.Word && w[0].Text.ToUpperInvariant() is "CONSTRAINT" or "PRIMARY" or "UNIQUE" or "FOREIGN" or "CHECK";
+            bool table = w[0].Kind == TokenKind.Word && w[0].Text.ToUpperInvariant() is "CONSTRAINT" or "PRIMARY" or "UNIQUE" or "FOREIGN" or "CHECK";
             string col = table ? null : w[0].Text;
             for (int k = table ? 0 : 1; k < w.Count; k++)
             {
