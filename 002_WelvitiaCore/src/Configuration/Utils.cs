@@ -532,21 +532,21 @@ namespace Welvitia.Core.Configuration
             return text;
         }
 
-        private static string GetAlias(string substring1, string substring2, string alias = "", bool includeBrackets = false)
+        private static string GetAlias(string qualifier, string name, string alias = "", bool includeBrackets = false)
         {
             string result = null;
 
             if (includeBrackets)
-                substring2 = BracketsAdd(substring2);
+                name = BracketsAdd(name);
 
-            result = substring2;
+            result = name;
 
-            if (!string.IsNullOrEmpty(substring1))
+            if (!string.IsNullOrEmpty(qualifier))
             {
                 if (includeBrackets)
-                    substring1 = BracketsAdd(substring1);
+                    qualifier = BracketsAdd(qualifier);
 
-                result = substring1 + "." + result;
+                result = qualifier + "." + result;
             }
 
             if (!string.IsNullOrEmpty(alias))
@@ -1721,9 +1721,9 @@ namespace Welvitia.Core.Configuration
 
         private static string EvaluateMarkerDotNet(string content)
         {
-            string evaluatorVB = @"({%MARKER%(?<%TAG%>(?>[^{}]+|{(?<Depth>)|}(?<-Depth>))*(?(Depth)(?!)))})";
-            string matchVB = evaluatorVB.Replace("%MARKER%", "VB!").Replace("%TAG%", "netVB");
-            string matchC = evaluatorVB.Replace("%MARKER%", "C!").Replace("%TAG%", "netC");
+            string markerPattern = @"({%MARKER%(?<%TAG%>(?>[^{}]+|{(?<Depth>)|}(?<-Depth>))*(?(Depth)(?!)))})";
+            string matchVB = markerPattern.Replace("%MARKER%", "VB!").Replace("%TAG%", "netVB");
+            string matchC = markerPattern.Replace("%MARKER%", "C!").Replace("%TAG%", "netC");
 
             Regex regex = new Regex(matchVB + "|" + matchC, RegexOptions.IgnoreCase | RegexOptions.Multiline);
 
