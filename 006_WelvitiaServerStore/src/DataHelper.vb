@@ -104,7 +104,7 @@ Public Module DataHelper
                 Dim eventID As Integer
                 ' The event ID is the company number, so "EMP12" logs ID 12. Names without a
                 ' numeric suffix log ID 0.
-                If IsNumeric(dataBaseName.Substring(3)) Then eventID = Convert.ToInt32(dataBaseName.Substring(3))
+                If dataBaseName IsNot Nothing AndAlso dataBaseName.Length > 3 AndAlso IsNumeric(dataBaseName.Substring(3)) Then eventID = Convert.ToInt32(dataBaseName.Substring(3))
                 eventLog.WriteEntry(Unescape(message.ToString), EventLogEntryType.Error, eventID)
             End Using
 
@@ -180,8 +180,9 @@ Public Module DataHelper
     End Function
 
     Private Function ExistsSubKey(registryKey As Microsoft.Win32.RegistryKey, subkey As String) As Boolean
-        Dim value As Microsoft.Win32.RegistryKey = registryKey.OpenSubKey(subkey, False)
-        Return value IsNot Nothing
+        Using value As Microsoft.Win32.RegistryKey = registryKey.OpenSubKey(subkey, False)
+            Return value IsNot Nothing
+        End Using
     End Function
 
     ''' <summary>
