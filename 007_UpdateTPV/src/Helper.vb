@@ -59,7 +59,9 @@ Public Class Helper
     End Function
 
     Public Shared Sub SetRegistryKeyAccessFull(name As String)
-        SetRegistryKeyAccessFull(Registry.LocalMachine.OpenSubKey(name, True))
+        Using theKey As RegistryKey = Registry.LocalMachine.OpenSubKey(name, True)
+            SetRegistryKeyAccessFull(theKey)
+        End Using
     End Sub
 
     Public Shared Sub SetRegistryKeyAccessFull(key As RegistryKey)
