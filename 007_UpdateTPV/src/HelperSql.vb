@@ -195,7 +195,11 @@ Public Class HelperSql
         If (String.IsNullOrWhiteSpace(user)) Then
             Return $"Data Source={server};Initial Catalog={database};Integrated Security=True;"
         Else
-            Return $"Data Source={server};Initial Catalog={database};User Id={user};Password={password};"
+            ' A user or password holding a semicolon, quote or equals sign is quoted.
+            Dim text As New Text.StringBuilder($"Data Source={server};Initial Catalog={database};")
+            Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(text, "User Id", user)
+            Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(text, "Password", password)
+            Return text.Append(";").ToString()
         End If
     End Function
 

@@ -12,6 +12,8 @@ Public Class HelperTests
     Public Sub ConnectionString_BlankUserGivesIntegratedSecurity_ElseSqlLogin()
         Assert.Equal("Data Source=(local)\;Initial Catalog=master;Integrated Security=True;", HelperSql.ConnectionString("(local)\", " ", "secret"))
         Assert.Equal("Data Source=srv;Initial Catalog=TPV;User Id=sa;Password=pw;", HelperSql.ConnectionString("srv", "sa", "pw", "TPV"))
+        Dim quoted As New Data.SqlClient.SqlConnectionStringBuilder(HelperSql.ConnectionString("srv", "sa", "p;w=1", "TPV"))
+        Assert.Equal({"sa", "p;w=1"}, {quoted.UserID, quoted.Password})
     End Sub
 
     <Fact>
