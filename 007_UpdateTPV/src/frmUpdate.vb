@@ -705,10 +705,12 @@ Public Class frmUpdate
                     HelperSql.ExecuteNonQuery(HelperSql.ConnectionString(BaseDatos), sentence)
                 Catch ex2 As Exception
                     RegistrarArchivoLog($"Error ejecutando sentencia sql:{ex2.Message}")
+                    Throw
                 End Try
             Next
         Catch ex As Exception
             RegistrarArchivoLog($"Error ejecutando script: {ex.Message}")
+            Throw
         End Try
     End Sub
 

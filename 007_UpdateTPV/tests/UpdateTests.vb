@@ -52,8 +52,11 @@ Public Class UpdateTests
         Zip(Path.Combine(downloads, "tpv.bd.003.zip"), New Dictionary(Of String, String) From {{"precios.sql", "ALTER TABLE Articulos ADD Precio decimal(18,2) NULL"}})
         Dim informes = Path.Combine(install, "Informes.zip")
         Zip(informes, New Dictionary(Of String, String) From {{"ventas.rpt", "ventas"}})
+        ' A plugin script whose second statement fails leaves the plugin at its old version.
+        Dim datafonos = Path.Combine(install, "Datafonos.zip")
+        Zip(datafonos, New Dictionary(Of String, String) From {{"Datafonos.002.sql", "CREATE TABLE Datafonos (Id int);" & vbCrLf & "INSERT INTO TablaQueNoExiste VALUES (1)"}})
 
-        Dim start As New ProcessStartInfo("mono", $"""{Path.Combine(install, "UpdateTPV.exe")}"" /q ""{informes}""") With {.UseShellExecute = False}
+        Dim start As New ProcessStartInfo("mono", $"""{Path.Combine(install, "UpdateTPV.exe")}"" /q ""{informes}"" ""{datafonos}""") With {.UseShellExecute = False}
         start.EnvironmentVariables("http_proxy") = _api.Url
         start.EnvironmentVariables("no_proxy") = "127.0.0.1,localhost"
         start.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -66,6 +69,7 @@ Public Class UpdateTests
         Assert.Equal(1, Convert.ToInt32(HelperSql.ExecuteScalar(database, "SELECT COUNT(*) FROM Articulos WHERE Precio IS NULL")))
         Assert.True(IO.File.Exists(Path.Combine(install, "Data", "Backup", "Update_TPVUpdate.bak")))
         Assert.Equal("ventas", IO.File.ReadAllText(Path.Combine(install, "Informes", "ventas.rpt")))
+        Assert.Equal("000", HelperSql.ExecuteScalar(database, "SELECT VersionBD FROM TPV_VERSION WHERE Nombre='Datafonos'"))
     End Sub
 
 End Class
