@@ -330,8 +330,8 @@ namespace Welvitia.Core
         /// <returns>Boolean que determina si el subkey existe o no</returns>
         public static bool ExistsSubKey(RegistryKey registryKey, string subkey)
         {
-            RegistryKey key = registryKey.OpenSubKey(subkey, false);
-            return key != null;
+            using (RegistryKey key = registryKey.OpenSubKey(subkey, false))
+                return key != null;
         }
     }
 }
