@@ -68,7 +68,11 @@ Public Class DataMSSQLServer
                 If String.IsNullOrWhiteSpace(_user) Then
                     _connectionString = String.Format("Data Source={0};Initial Catalog={1};Integrated Security=True;TrustServerCertificate=false;Encrypt=false;", _server, _dataBase)
                 Else
-                    _connectionString = String.Format("Data Source={0};Initial Catalog={1};User Id={2};Password={3};Encrypt=false;", _server, _dataBase, _user, _password)
+                    ' A user or password holding a semicolon, quote or equals sign is quoted.
+                    Dim text As New Text.StringBuilder(String.Format("Data Source={0};Initial Catalog={1};", _server, _dataBase))
+                    Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(text, "User Id", _user)
+                    Data.Common.DbConnectionStringBuilder.AppendKeyValuePair(text, "Password", _password)
+                    _connectionString = text.Append(";Encrypt=false;").ToString()
                 End If
             End If
             Return _connectionString
