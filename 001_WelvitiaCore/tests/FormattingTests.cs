@@ -115,6 +115,8 @@ namespace Welvitia.Core.Tests
             Assert.Equal(FormatValueStyle.Short, dateTime.Date.StyleYear);
             Assert.Equal(FormatValueStyle.None, dateTime.Time.StyleSecond);
             Assert.Equal("MM/dd/yy HH:mm", dateTime.GetFormatDateTime());
+            // Month and year alone keep the day-month-year order, which starts with the missing day.
+            Assert.Equal("MM/yyyy", new FormatSettings("MM/yyyy").GetFormatDate());
         }
     }
 }

@@ -180,21 +180,20 @@ namespace Welvitia.Core.Configuration
             {
                 case FormatDateOrder.MonthDayYear:
                     format = month;
-                    // Each later field is appended only if the chain so far is non-empty, so a
-                    // missing leading field drops the rest of the date; for example, month None in
-                    // MonthDayYear order gives an empty date part.
-                    if (!string.IsNullOrEmpty(format) && !string.IsNullOrEmpty(day)) format = format + separator + day;
-                    if (!string.IsNullOrEmpty(format) && !string.IsNullOrEmpty(year)) format = format + separator + year;
+                    // A separator is inserted only between two non-empty fields, so a missing
+                    // leading field keeps the rest of the date.
+                    if (!string.IsNullOrEmpty(day)) format = string.IsNullOrEmpty(format) ? day : format + separator + day;
+                    if (!string.IsNullOrEmpty(year)) format = string.IsNullOrEmpty(format) ? year : format + separator + year;
                     break;
                 case FormatDateOrder.YearMonthDay:
                     format = year;
-                    if (!string.IsNullOrEmpty(format) && !string.IsNullOrEmpty(month)) format = format + separator + month;
-                    if (!string.IsNullOrEmpty(format) && !string.IsNullOrEmpty(day)) format = format + separator + day;
+                    if (!string.IsNullOrEmpty(month)) format = string.IsNullOrEmpty(format) ? month : format + separator + month;
+                    if (!string.IsNullOrEmpty(day)) format = string.IsNullOrEmpty(format) ? day : format + separator + day;
                     break;
                 default:
                     format = day;
-                    if (!string.IsNullOrEmpty(format) && !string.IsNullOrEmpty(month)) format = format + separator + month;
-                    if (!string.IsNullOrEmpty(format) && !string.IsNullOrEmpty(year)) format = format + separator + year;
+                    if (!string.IsNullOrEmpty(month)) format = string.IsNullOrEmpty(format) ? month : format + separator + month;
+                    if (!string.IsNullOrEmpty(year)) format = string.IsNullOrEmpty(format) ? year : format + separator + year;
                     break;
             }
 
