@@ -569,7 +569,7 @@ namespace Welvitia.Core.Configuration
             if (IsExpression(data.Field))
             {
                 if (string.IsNullOrEmpty(data.Alias))
-                    result = GetFieldAlias(data.Field, includeBrackets);
+                    result = data.Field;
                 else
                     result = GetFieldAlias(data.Alias, includeBrackets);
             }

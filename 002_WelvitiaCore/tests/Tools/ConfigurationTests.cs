@@ -26,8 +26,9 @@ namespace Welvitia.Core.Tools.Tests
             Assert.Equal(new[] { "Emp0001", "Clientes", "Nombre", "N" }, new[] { field.Database, field.Table, field.Field, field.Alias });
             Assert.Equal("Emp0001", Utils.GetDataFieldAlias("[Emp0001].[dbo].[Clientes].[Nombre]").Database);
             Assert.Equal("[Emp0001].[Clientes].[Nombre] AS [N]", Utils.GetFieldAlias("Emp0001.Clientes.Nombre AS N", true));
-            // An expression keeps only its alias.
+            // An expression keeps only its alias; without one it stays as written.
             Assert.Equal("Total", Utils.GetFieldAlias("SUM(Importe) AS Total"));
+            Assert.Equal("SUM(Importe)", Utils.GetFieldAlias("SUM(Importe)"));
             var table = Utils.GetDataTableAlias("[Emp0001].[dbo].[Notas] AS [n]");
             Assert.Equal(new[] { "Notas", "n" }, new[] { table.Table, table.Alias });
 
