@@ -123,8 +123,9 @@ Public Class HelperSql
 
     Public Shared Function SplitSentences(ByVal sentences As String) As List(Of String)
         ' The capture group makes Regex.Split return each ";" or "GO" as its own element.
-        ' ExcludeLine removes those elements, along with blank pieces.
-        Dim listSentences As List(Of String) = Regex.Split(sentences, "(;|\bGO\b)(?=[^']*)", RegexOptions.Multiline Or RegexOptions.IgnoreCase)?.ToList()
+        ' ExcludeLine removes those elements, along with blank pieces. The lookahead splits only
+        ' where an even number of quotes follows, so a ";" or "GO" inside a string literal stays.
+        Dim listSentences As List(Of String) = Regex.Split(sentences, "(;|\bGO\b)(?=(?:[^']*'[^']*')*[^']*\z)", RegexOptions.Multiline Or RegexOptions.IgnoreCase)?.ToList()
         ' GO is a client batch separator, not T-SQL. It must be removed before the pieces are
         ' passed to SqlCommand.
         listSentences.RemoveAll(Function(s As String) ExcludeLine(s))

@@ -6,6 +6,8 @@ Public Class HelperTests
         Dim sentences = HelperSql.SplitSentences("CREATE TABLE A (Id int);" & vbCrLf & "GO" & vbCrLf & "INSERT INTO A VALUES (1);;" & vbCrLf & "  " & vbCrLf & "go" & vbCrLf & "SELECT * FROM A")
 
         Assert.Equal({"CREATE TABLE A (Id int)", "INSERT INTO A VALUES (1)", "SELECT * FROM A"}, sentences.Select(Function(s) s.Trim()).ToArray())
+        ' A ";" or "go" inside a string literal does not split the statement.
+        Assert.Equal({"INSERT INTO A VALUES ('a;b go')", "SELECT 1"}, HelperSql.SplitSentences("INSERT INTO A VALUES ('a;b go');SELECT 1").ToArray())
     End Sub
 
     <Fact>
